@@ -50,6 +50,7 @@ Public Class util
         SJIS = 0
         UTF8NotBOM = 1
         UTF8BOM = 2
+        utf7EUC = 3
     End Enum
 #End Region
 
@@ -857,6 +858,9 @@ Public Class util
             Case ENCODE_DIV.UTF8BOM
                 ' True makes writers such as StreamWriter emit a BOM; False writes none.
                 Return New UTF8Encoding(True)
+            Case ENCODE_DIV.utf7EUC
+                ' EUC-JP: its single-byte range is ASCII, so Base64 text keeps its bytes.
+                Return Encoding.GetEncoding("EUC-JP")
             Case Else
                 ' Unknown values fall back to Shift_JIS.
                 Return Encoding.GetEncoding("Shift_JIS")

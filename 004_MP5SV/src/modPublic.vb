@@ -12,23 +12,15 @@ Imports drabeTia.dbItems
 Imports etr10lib.config
 
 ''' <summary>
-''' Shared state for the tool, filled by frmMain during load and initialisation and read by modDB.
+''' Shared state for the tool, filled by frmMain during load and initialisation.
 ''' </summary>
 Module modPublic
 
 #Region " 共通変数 "
 
-    Public oCore As core = Nothing
-
-    Public oSystemInfo As systemInfoItem = Nothing
-
-    Public oUtil As util = Nothing
-
-    Public oDbItem As dbItem = Nothing
+    ' oCore, oSystemInfo, oUtil, oDbItem and oMsgInfo are shared with etr10lib: etr10lib.config.modCommon.
 
     Public oRm As System.Resources.ResourceManager = Nothing
-
-    Public oMsgInfo As appException = Nothing
 
 
     Public SpNo As Integer = 0

@@ -513,7 +513,7 @@ Namespace contracts
 
             Try
                 nowTime = Now
-                If oUtil.DBtype = dbItem.DB_TYPE.SQLServer Then
+                If oUtil.DBtype = dbItem.DB_TYPE.SQLSV Then
                     If oDbItem.Conn Is Nothing Then
                         oDbItem.Conn = getDBConnection(oDbItem.Conn, oUtil.MdbFileName, _
                                                        oUtil.MdbPassword, _
@@ -827,7 +827,7 @@ Namespace contracts
                 If getTrialDiv(judge.modJudge.CONTENT_DIV.ETR) <> TRIAL_DIV.FreeTrial _
                         AndAlso Net.NetworkInformation.NetworkInterface.GetIsNetworkAvailable() = True _
                         AndAlso pUsablePeriodURI <> String.Empty Then
-                    checkUsableByOnLine(pUsablePeriodURI, util.ENCODE_DIV.utf8)
+                    checkUsableByOnLine(pUsablePeriodURI, util.ENCODE_DIV.UTF8NotBOM)
                 End If
 
                 Return getTimeLimitStatus()
@@ -837,7 +837,7 @@ Namespace contracts
         End Function
 
 
-        Private Sub checkUsableByOnLine(ByVal pUsablePeriodURI As String, Optional ByVal pEncode As util.ENCODE_DIV = util.ENCODE_DIV.utf8)
+        Private Sub checkUsableByOnLine(ByVal pUsablePeriodURI As String, Optional ByVal pEncode As util.ENCODE_DIV = util.ENCODE_DIV.UTF8NotBOM)
             Dim workURL As System.Text.StringBuilder = Nothing
             Dim webString As String = String.Empty
             Dim webTbl As Hashtable = Nothing
@@ -903,7 +903,7 @@ Namespace contracts
                 targetAlertKey = SYS_PRM_TIMELIMIT_ALERT
 
                 nowTime = Now
-                If oUtil.DBtype = dbItem.DB_TYPE.SQLServer Then
+                If oUtil.DBtype = dbItem.DB_TYPE.SQLSV Then
                     nowTime = getNowTime(oDbItem.Conn)
                 End If
 
@@ -1793,7 +1793,7 @@ Namespace contracts
             Dim studentCount As Integer = 0
 
             Try
-                If oUtil.DBtype = dbItem.DB_TYPE.SQLServer Then
+                If oUtil.DBtype = dbItem.DB_TYPE.SQLSV Then
                     ' SQLでは接続の判定は行わない 
                 ElseIf IO.File.Exists(path) = False Then
                     Throw New Exception("ファイル[" & path & "]が存在しません。ご確認ください。")
@@ -1806,7 +1806,7 @@ Namespace contracts
 
             If pIsCheckSelf = True Then
                 Try
-                    If oUtil.DBtype = dbItem.DB_TYPE.SQLServer Then
+                    If oUtil.DBtype = dbItem.DB_TYPE.SQLSV Then
                         If path = dbItem.getAppendInstanceName(System.Net.Dns.GetHostName(), "LSOFTETR10DB", oUtil.DBtype) Then
                             Throw New Exception("指定されたデータベースはこのコンピュータの中にある為、ネットワークモードにできません。")
                         ElseIf path = dbItem.getAppendInstanceName(networkItem.getIPaddressByHostname(System.Net.Dns.GetHostName()), "LSOFTETR10DB", oUtil.DBtype) Then
@@ -1974,7 +1974,7 @@ Namespace contracts
             Dim ejMode As RUN_SYMBOL = RUN_SYMBOL.Standard
 
             Try
-                If oUtil.DBtype = dbItem.DB_TYPE.SQLServer Then
+                If oUtil.DBtype = dbItem.DB_TYPE.SQLSV Then
                     ' SQLでは接続の判定は行わない 
                 ElseIf IO.File.Exists(path) = False Then
                     Throw New Exception("ファイル[" & path & "]が存在しません。ご確認ください。")
@@ -1990,7 +1990,7 @@ Namespace contracts
                 ' 同一MDBへの接続は行わない 
 
                 Try
-                    If oUtil.DBtype = dbItem.DB_TYPE.SQLServer Then
+                    If oUtil.DBtype = dbItem.DB_TYPE.SQLSV Then
                         If path = dbItem.getAppendInstanceName(System.Net.Dns.GetHostName(), "LSOFTETR10DB", oUtil.DBtype) Then
                             Throw New Exception("指定されたデータベースはこのコンピュータの中にある為、ｅトレ親機として接続できません。")
                         ElseIf path = dbItem.getAppendInstanceName(networkItem.getIPaddressByHostname(System.Net.Dns.GetHostName()), "LSOFTETR10DB", oUtil.DBtype) Then
@@ -2462,7 +2462,7 @@ Namespace contracts
                                                     ByVal pInitKey As String, _
                                                     ByVal pSpNo As Integer, _
                                                     ByVal pEjNo As Integer, _
-                                                    Optional ByVal pEncode As util.ENCODE_DIV = util.ENCODE_DIV.utf8) As Contract
+                                                    Optional ByVal pEncode As util.ENCODE_DIV = util.ENCODE_DIV.UTF8NotBOM) As Contract
             Dim workURI As System.Text.StringBuilder = Nothing
             Dim webTbl As Hashtable = Nothing
             Dim errorMessage As String = String.Empty
