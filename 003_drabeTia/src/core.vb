@@ -12,14 +12,11 @@ Public Class core
 
     Public Property LogItem As logCtrl
 
-    Public Property DbItem As dbItems.dbItem
-
     Public Sub New(ByVal pSystemInfo As systemInfoItem, ByVal pMsgItem As appException, ByVal pUtil As util, ByVal pLog As logCtrl, ByVal pDbItem As dbItems.dbItem)
         SystemInfo = pSystemInfo
         MsgItem = pMsgItem
         UtilItem = pUtil
         LogItem = pLog
-        DbItem = pDbItem
     End Sub
 
 End Class

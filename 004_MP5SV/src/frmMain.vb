@@ -243,7 +243,7 @@ Public Class frmMain
         frmUtil.showStatusMessage("データの準備中...", lbl)
 
         ' Scripts run on the local named instance as sa, with schema etr10.
-        oUtil.DBtype = dbItem.DB_TYPE.SQL
+        oUtil.DBtype = dbItem.DB_TYPE.SQLSV
         oUtil.MdbFileName = "localhost\LSOFTETR10DB"
         oUtil.MdbPassword = "<sa-password>"
         oUtil.DBUserName = "sa"
