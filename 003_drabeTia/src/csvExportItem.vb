@@ -47,9 +47,22 @@ Public Class csvExportItem
         End Try
     End Sub
 
+    ''' <summary>
+    ''' The column names of the first table, each in double quotes.
+    ''' </summary>
     Protected Overridable Sub ExportHeader(ByVal pSw As StreamWriter)
+        If vDataSet.Tables.Count = 0 Then Exit Sub
+        pSw.WriteLine(String.Join(",", vDataSet.Tables(0).Columns.Cast(Of DataColumn).Select(Function(c) util.getAppendedDoubleQuote(c.ColumnName, True))))
     End Sub
+    ''' <summary>
+    ''' One line a row for every table; each value in double quotes (quotes inside doubled), Null as "".
+    ''' </summary>
     Protected Overridable Sub ExportBody(ByVal pSw As StreamWriter)
+        For Each vTable As DataTable In vDataSet.Tables
+            For Each vRow As DataRow In vTable.Rows
+                pSw.WriteLine(String.Join(",", vRow.ItemArray.Select(Function(v) util.getAppendedDoubleQuote(Convert.ToString(v), True))))
+            Next
+        Next
     End Sub
     Protected Overridable Sub ExportFooter(ByVal pSw As StreamWriter)
     End Sub

@@ -108,12 +108,10 @@ Public Class lsListView
         End Get
         Set(ByVal value As Boolean)
             vShowSwitchKeepLine = value
-            ' Whether the menu is added or removed depends on the recorded captions, which
-            ' addSwitchKeepLineMenu fills in.
-            If vUnKeepMenu <> String.Empty OrElse vKeepMenu <> String.Empty Then
-                removeSwitchKeepLineMenu(CMENU_CHECK_UNKEEP, CMENU_CHECK_KEEP)
-            Else
+            If vShowSwitchKeepLine Then
                 addSwitchKeepLineMenu(CMENU_CHECK_UNKEEP, CMENU_CHECK_KEEP)
+            Else
+                removeSwitchKeepLineMenu(CMENU_CHECK_UNKEEP, CMENU_CHECK_KEEP)
             End If
         End Set
     End Property
@@ -418,7 +416,7 @@ Public Class lsListView
         Try
             ' Checking a row clears the selection unless KeepLineStatus is set, mirroring
             ' OnSelectedIndexChanged.
-            If MyBase.SelectedItems.Count > 0 Then
+            If MyBase.SelectedItems.Count > 0 AndAlso e.Item.Checked Then
                 If vIsKeepLineStatus = False Then
                     MyBase.SelectedItems.Clear()
                 End If
@@ -602,8 +600,7 @@ Public Class lsListView
         Try
             moveLvis = getOrderedSelectedItems(ListViewTarget.Both)
 
-            ' The button is also disabled when exactly one row is targeted, not only when none is.
-            If moveLvis.Count <= 1 Then
+            If moveLvis.Count < 1 Then
                 pButton.Enabled = False
             ElseIf pDirection = ListViewMoveDirection.Up Then
                 pButton.Enabled = (CType(moveLvis(0), ListViewItem).Index > 0)

@@ -747,12 +747,12 @@ Public Class util
     Public Shared Function ToRoundDown(ByVal dValue As Double, ByVal iDigits As Integer) As Double
         ' Truncates toward zero: 1.239 with 2 gives 1.23 and -1.239 gives -1.23. A negative
         ' iDigits works on tens, so 1234 with -1 gives 1230.
-        Dim dCoef As Double = 10 ^ iDigits
+        Dim dCoef As Decimal = CDec(10 ^ iDigits)
 
         If dValue > 0 Then
-            Return Math.Floor(dValue * dCoef) / dCoef
+            Return CDbl(Math.Floor(CDec(dValue) * dCoef) / dCoef)
         Else
-            Return Math.Ceiling(dValue * dCoef) / dCoef
+            Return CDbl(Math.Ceiling(CDec(dValue) * dCoef) / dCoef)
         End If
     End Function
     Private Shared Function getSuppliedPath(ByVal pPath As String, ByVal pSupplyPath As String) As String
@@ -907,9 +907,9 @@ Public Class util
             exeConfig = System.Configuration.ConfigurationManager.OpenMappedExeConfiguration(fileMap, System.Configuration.ConfigurationUserLevel.None)
             If exeConfig.AppSettings.Settings(pFieldName) Is Nothing Then Return String.Empty
             If pCryptKey = String.Empty Then
-                Return exeConfig.AppSettings.Settings(pFieldName).ToString
+                Return exeConfig.AppSettings.Settings(pFieldName).Value
             Else
-                Return cryptCtrl.DecryptString(exeConfig.AppSettings.Settings(pFieldName).ToString, pCryptKey)
+                Return cryptCtrl.DecryptString(exeConfig.AppSettings.Settings(pFieldName).Value, pCryptKey)
             End If
         End If
     End Function

@@ -991,7 +991,7 @@ Namespace dbItems
                 Catch ex As Exception
                     ' Only the SQL Server path reconnects. The SQL Server Compact and OLE DB paths
                     ' pass their errors straight through.
-                    If reConnectDB(pConn, pSleepTime, pTimeOutSecConnect, pRetryConnectTimes) = True Then
+                    If pConn.State <> ConnectionState.Open AndAlso reConnectDB(pConn, pSleepTime, pTimeOutSecConnect, pRetryConnectTimes) = True Then
                         Return getFieldNames(pConn, pTableName, pSchemeName, pTr, pSleepTime, pTimeOutSecConnect, pRetryConnectTimes)
                     Else
                         Throw ex
@@ -1108,7 +1108,7 @@ Namespace dbItems
                 Return getDataReader(pConn, pSQL, pParameters, pTr, pCommandTimeOut)
 
             Catch ex As Exception
-                If reConnectDB(pConn, pSleepTime, pTimeOutSecConnect, pRetryConnectTimes) = True Then
+                If pConn.State <> ConnectionState.Open AndAlso reConnectDB(pConn, pSleepTime, pTimeOutSecConnect, pRetryConnectTimes) = True Then
                     Return getDataReaderForReTry(pConn, pSQL, pParameters, pTr, pSleepTime, pTimeOutSecConnect, pRetryConnectTimes, pCommandTimeOut)
                 Else
                     Throw
@@ -1132,7 +1132,7 @@ Namespace dbItems
                 Return getRecordCount(pConn, pFrom, pWhere, pExtend, pParameters, pTr)
 
             Catch ex As Exception
-                If reConnectDB(pConn, pSleepTime, pTimeOutSecConnect, pRetryConnectTimes) = True Then
+                If pConn.State <> ConnectionState.Open AndAlso reConnectDB(pConn, pSleepTime, pTimeOutSecConnect, pRetryConnectTimes) = True Then
                     Return getRecordCountForReTry(pConn, pFrom, pWhere, pExtend, pParameters, pTr, pSleepTime, pTimeOutSecConnect, pRetryConnectTimes)
                 Else
                     Throw

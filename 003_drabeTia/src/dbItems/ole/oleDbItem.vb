@@ -365,12 +365,11 @@ Namespace dbItems.ole
             ret = New System.Collections.Generic.List(Of String)
 
             '構造を取得
-            tbl = pConn.GetOleDbSchemaTable(Data.OleDb.OleDbSchemaGuid.Tables, New Object() {Nothing, Nothing, Nothing, "TABLE"})
+            tbl = pConn.GetOleDbSchemaTable(Data.OleDb.OleDbSchemaGuid.Columns, New Object() {Nothing, Nothing, pTableName, Nothing})
 
-            ' The schema query above restricts by catalog, schema, name and type in that order,
-            ' and the type "TABLE" keeps views and system tables out of the rows read here.
+            ' The schema query above restricts by catalog, schema, table and column in that order.
             For i = 0 To tbl.Rows.Count - 1
-                ret.Add(tbl.Rows(i).Item("TABLE_NAME").ToString)
+                ret.Add(tbl.Rows(i).Item("COLUMN_NAME").ToString)
             Next
 
             Return ret

@@ -82,6 +82,8 @@ Public Class sqlDbItem
             ' appended.
             Throw (New Exception("データベースへのログインに失敗しました。" & ex.Message))
         End Try
+        ' Schema updates run on the newly opened connection, as in oleDbItem.Connect.
+        If pDbModifies IsNot Nothing Then dbModifies.dbModifyLaunch.Execute(pConn, pDbModifies.Cast(Of dbModifies.dbModifyBase)().ToList())
         Return pConn
     End Function
 
@@ -119,7 +121,8 @@ Public Class sqlDbItem
             Return DirectCast(dbItem.getDataReader(pConn, pSQL, pParameters, pTr, -1), SqlClient.SqlDataReader)
         Catch ex As Exception
             Dim TmpConn As System.Data.Common.DbConnection = pConn
-            If reConnectDB(TmpConn, -1, -1, -1) Then
+            If pConn.State <> ConnectionState.Open AndAlso reConnectDB(TmpConn, -1, -1, -1) Then
+                pConn = DirectCast(TmpConn, SqlClient.SqlConnection)
                 Return getDataReader(pConn, pSQL, pParameters, pTr)
             Else
                 Throw ex

@@ -111,6 +111,8 @@ Namespace dbItems.sqlce
             Catch ex As Exception
                 Throw (New System.Exception("データベースへのログインに失敗しました。" & ex.Message))
             End Try
+            ' Schema updates run on the newly opened connection, as in oleDbItem.Connect.
+            If pDbModifies IsNot Nothing Then dbModifies.dbModifyLaunch.Execute(pConn, pDbModifies.Cast(Of dbModifies.dbModifyBase)().ToList())
 
             Return pConn
         End Function
@@ -349,10 +351,11 @@ Namespace dbItems.sqlce
             Dim params As ArrayList = Nothing
 
             params = setDbParameter(params, "@p_table_name", pTableName)
+            params = setDbParameter(params, "@p_column_name", pColumnName)
 
             Using dr As System.Data.SqlServerCe.SqlCeDataReader = _
                           getDataReader(pConn, _
-                                        "SELECT COUNT(*) AS cnt FROM INFORMATION_SCHEMA.TABLES WHERE (TABLE_NAME = @p_table_name) AND (TABLE_TYPE = 'TABLE')", _
+                                        "SELECT COUNT(*) AS cnt FROM INFORMATION_SCHEMA.COLUMNS WHERE (TABLE_NAME = @p_table_name) AND (COLUMN_NAME = @p_column_name)", _
                                         params)
                 ' COUNT(*) always yields one row, so the count value decides the result.
                 If dr.Read() Then
