@@ -243,7 +243,7 @@ Public Class systemInfoItem
             Using regkey As Microsoft.Win32.RegistryKey = getUserRegistory(pRegPath)
                 ' Stored as REG_SZ, not DWORD. For example, 5 is saved as "5", and getRegistryData
                 ' relies on CInt to read it.
-                regkey.SetValue(pKeyName, pValue, RegistryValueKind.String)
+                regkey.SetValue(pKeyName, pValue.ToString, RegistryValueKind.String)
             End Using
         Catch ex As Exception
             Throw ex

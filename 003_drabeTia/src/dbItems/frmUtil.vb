@@ -172,14 +172,14 @@ Namespace dbItems
                 formState = f.WindowState
             Else
                 formState = FormWindowState.Normal
-                reg.SetValue("Left", CObj(f.Left), Microsoft.Win32.RegistryValueKind.String)
-                reg.SetValue("Top", CObj(f.Top), Microsoft.Win32.RegistryValueKind.String)
-                reg.SetValue("Width", CObj(f.Width), Microsoft.Win32.RegistryValueKind.String)
-                reg.SetValue("Height", CObj(f.Height), Microsoft.Win32.RegistryValueKind.String)
+                reg.SetValue("Left", CObj(f.Left.ToString), Microsoft.Win32.RegistryValueKind.String)
+                reg.SetValue("Top", CObj(f.Top.ToString), Microsoft.Win32.RegistryValueKind.String)
+                reg.SetValue("Width", CObj(f.Width.ToString), Microsoft.Win32.RegistryValueKind.String)
+                reg.SetValue("Height", CObj(f.Height.ToString), Microsoft.Win32.RegistryValueKind.String)
             End If
             ' The state is saved as a string holding the enum's integer value. InitializeForm
             ' reads it back with CInt, and only Maximized is ever restored.
-            reg.SetValue("State", CObj(CInt(formState)), Microsoft.Win32.RegistryValueKind.String)
+            reg.SetValue("State", CObj(CInt(formState).ToString), Microsoft.Win32.RegistryValueKind.String)
             'listview list column width 退避
             For Each tmpCurrent As Control In Me.getSpecifiedControls(f, frmUtil.CONTROL_TYPE.ListViewAndPanel)
                 Me.saveLayout(f.Name, tmpCurrent)
