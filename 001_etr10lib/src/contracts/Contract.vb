@@ -843,6 +843,40 @@ Namespace contracts
             Dim webTbl As Hashtable = Nothing
             Dim usableCode As String = String.Empty
             Dim usableSummary As String = String.Empty
+
+            workURL = New Text.StringBuilder
+            workURL.Append(pUsablePeriodURI)
+            workURL.Append("?")
+            workURL.Append("id=")
+            workURL.Append(Uri.EscapeDataString(getUserLicenseID))
+            workURL.Append("&")
+            workURL.Append("pw=")
+            workURL.Append(Uri.EscapeDataString(getUserPassword))
+
+            webTbl = webClientItem.getWebResponseTable(workURL.ToString, pEncode, False)
+            ' 受信できない場合はオンラインでの判定を行わない（使用期限はシステムファイルで判定する）
+            If webTbl.Count < 1 Then Exit Sub
+
+            If webTbl.ContainsKey("stat") Then usableCode = webTbl("stat").ToString
+            If webTbl.ContainsKey("summary") Then usableSummary = webTbl("summary").ToString
+
+            Select Case usableCode
+                Case CInt(ONLINE_USABLE_STATUS.UsablePeriod).ToString
+                    Exit Sub
+                Case CInt(ONLINE_USABLE_STATUS.AlreadyFinish).ToString
+                    webString = "体験期間が終了しています。"
+                Case CInt(ONLINE_USABLE_STATUS.NotYetStart).ToString
+                    webString = "体験期間が開始されていません。"
+                Case CInt(ONLINE_USABLE_STATUS.UnknownUser).ToString
+                    webString = "登録されていないユーザーです。"
+                Case CInt(ONLINE_USABLE_STATUS.UnknowError).ToString
+                    webString = "ライセンスIDまたはパスワードが一致しません。"
+                Case Else
+                    webString = "コード-3：認識できないコードを取得しました。[" & usableCode & "]"
+            End Select
+            If usableSummary <> String.Empty Then webString &= vbCrLf & usableSummary
+
+            Throw New Exception("このライセンスは現在使用することができません。" & vbCrLf & webString)
         End Sub
 
         ''' <summary>体験ライセンスの使用期間が定められているか</summary>
@@ -975,6 +1009,7 @@ Namespace contracts
                     Return AUTH_RESULTS.IllegalOperationForDate
                 End If
             Catch ex As Exception
+                Return AUTH_RESULTS.UnknownReason
             End Try
         End Function
 
@@ -2395,7 +2430,7 @@ Namespace contracts
                         pSys = New Contract
                         Try
                             pSys.UserInfo = pSys.setContractValue(pSys.UserInfo, "ID", dbItem.getStringField(dr, "id", False, ""))
-                            pSys.UserInfo = pSys.setContractValue(pSys.UserInfo, "Passwd", dbItem.getStringField(dr, "password", False, ""))
+                            pSys.UserInfo = pSys.setContractValue(pSys.UserInfo, "Passwd", dbItem.getStringField(dr, "passwd", False, ""))
                             pSys.UserInfo = pSys.setContractValue(pSys.UserInfo, "Name", dbItem.getStringField(dr, "name", True, ""))
                             pSys.UserInfo = pSys.setContractValue(pSys.UserInfo, "InitKey", pInitKey)
                         Catch ex As Exception
