@@ -703,7 +703,7 @@ Public Class commandItem
             ' arguments must have no space in its path and is always relative to the setup
             ' folder. A path with a drive colon and no space is used as it is.
             If vArg1.IndexOf(" ") > 0 Then
-                vTarget = Application.StartupPath + "\" + vArg1.Substring(0, vArg1.IndexOf(" ") - 1)
+                vTarget = Application.StartupPath + "\" + vArg1.Substring(0, vArg1.IndexOf(" "))
                 vArgments = vArg1.Substring(vArg1.IndexOf(" ") + 1)
             ElseIf vArg1.IndexOf(":") > 0 Then
                 vTarget = vArg1
@@ -973,6 +973,8 @@ Public Class commandItem
                     For Each vItem As Integer In vInstallableList
                         If vItem > vInstalledList(vCount) Then
                             Return True
+                        ElseIf vItem < vInstalledList(vCount) Then
+                            Return False
                         End If
                         vCount = vCount + 1
                     Next

@@ -274,7 +274,7 @@ Public Class frmMain
                         Case drabeTia.dbItems.dbItem.DB_TYPE.SQLCE
                             oDbItem = New drabeTia.dbItems.sqlce.sqlCeItem(New List(Of drabeTia.dbItems.dbModifies.dbModifyBase), Nothing, Nothing)
                             oDbItem.Conn = drabeTia.dbItems.sqlce.sqlCeItem.Connect(
-                                                           New System.Data.SqlServerCe.SqlCeConnection, getWindowsDrive() & "etr10.sdf",
+                                                           New System.Data.SqlServerCe.SqlCeConnection, getWindowsDrive() & "\alranix\etr10.sdf",
                                                            "<ETR10_DB_PASSWORD>", "ｅトレ・ｅジャッジ セットアップ", Nothing)
                         Case drabeTia.dbItems.dbItem.DB_TYPE.SQLSV
                             oDbItem = New drabeTia.dbItems.sql.sqlDbItem(New List(Of drabeTia.dbItems.dbModifies.dbModifyBase), Nothing, Nothing)
@@ -289,13 +289,13 @@ Public Class frmMain
 
                             End Try
 
-                        Case drabeTia.dbItems.dbItem.DB_TYPE.OLEDB
+                        Case drabeTia.dbItems.dbItem.DB_TYPE.ACCESS
                             oDbItem = New drabeTia.dbItems.ole.oleDbItem(New List(Of drabeTia.dbItems.dbModifies.dbModifyBase), Nothing, Nothing)
                             oDbItem.Conn = drabeTia.dbItems.ole.oleDbItem.Connect(
-                                                        New System.Data.OleDb.OleDbConnection, getWindowsDrive() & "etr10.mdb",
+                                                        New System.Data.OleDb.OleDbConnection, getWindowsDrive() & "\alranix\etr10.mdb",
                                                         "<ETR10_DB_PASSWORD>", "ｅトレ・ｅジャッジ セットアップ", Nothing,
-                                                        drabeTia.dbItems.dbItem.OLEDB_TYPE.MDB,
-                                                        drabeTia.dbItems.dbItem.OLEDB_VER.ACE12)
+                                                        drabeTia.dbItems.dbItem.OLEDB_TYPE.Ace,
+                                                        drabeTia.dbItems.dbItem.OLEDB_VER.Ver12)
                     End Select
 
 
@@ -327,8 +327,8 @@ Public Class frmMain
                     oDbItem.Conn = drabeTia.dbItems.ole.oleDbItem.Connect(
                                                 New System.Data.OleDb.OleDbConnection, getWindowsDrive() & "\alranix\etr7.mdb",
                                                 "<APP_KEY>", "ｅトレ・ｅジャッジ セットアップ", Nothing,
-                                                drabeTia.dbItems.dbItem.OLEDB_TYPE.MDB,
-                                                drabeTia.dbItems.dbItem.OLEDB_VER.ACE12)
+                                                drabeTia.dbItems.dbItem.OLEDB_TYPE.Ace,
+                                                drabeTia.dbItems.dbItem.OLEDB_VER.Ver12)
 
                     ' Unlike the etr10 case, only a non-null connection is required here. Any
                     ' failure falls through to the defaults.
