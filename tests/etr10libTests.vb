@@ -3,27 +3,27 @@ Imports etr10lib.config
 Imports etr10lib.contracts
 Imports etr10lib.judge
 
+''' <summary>The licence file lies in SystemDrive\alranix, SystemDrive standing for a temporary folder.</summary>
+<Collection("SystemDrive")>
 Public Class etr10libTests
     Implements IDisposable
 
     Private Const PRODUCTION As String = "etr10libTests"
-    Private ReadOnly vFolder As String = "etr10libTests_" & Guid.NewGuid().ToString("N")
-    Private ReadOnly vDir As String
+    Private ReadOnly vDrive As String = Path.Combine(Path.GetTempPath(), "etr10lib." & Guid.NewGuid().ToString("N"))
+    Private ReadOnly vDir As String = Path.Combine(vDrive, "alranix")
 
     Public Sub New()
-        ' The licence file lives at SystemDrive\VxdFolder\VxdFileName; with no SystemDrive the folder is taken from the root.
-        If String.IsNullOrEmpty(util.getWindowsDrive()) Then vFolder = "tmp/" & vFolder
-        vDir = util.getWindowsDrive() & "/" & vFolder
         Directory.CreateDirectory(vDir)
+        Environment.SetEnvironmentVariable("SystemDrive", vDrive)
         oSystemInfo = New systemInfoItem("etr10", "ｅトレ", PRODUCTION, "1.0", "", "", Nothing, "appIcon")
-        oUtil = New util() With {.VxdFolder = vFolder, .VxdFileName = "System.vxd", .DBtype = dbItem.DB_TYPE.UnDefined}
+        oUtil = New util() With {.VxdFolder = "alranix", .VxdFileName = "System.vxd", .DBtype = dbItem.DB_TYPE.UnDefined}
         oCore = New core(oSystemInfo, Nothing, oUtil, Nothing, Nothing)
         oDbItem = Nothing
         oSys = Nothing
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        Directory.Delete(vDir, True)
+        Directory.Delete(vDrive, True)
         Microsoft.Win32.Registry.CurrentUser.DeleteSubKeyTree("Software\" & PRODUCTION, False)
     End Sub
 
@@ -65,8 +65,8 @@ Public Class etr10libTests
 
         Assert.Equal(dbItem.DB_TYPE.SQLSV, vEnv.DBType)
         Assert.Equal("localhost\LSOFTETR10DB", vEnv.SQLSVip)
-        Assert.Equal("http://localhost:18080/init", vEnv.InitContractURI)
-        Assert.Equal("http://localhost:18080/usable", vEnv.UsablePeriodURI)
+        Assert.Equal("http://localhost:18093/init", vEnv.InitContractURI)
+        Assert.Equal("http://localhost:18093/usable", vEnv.UsablePeriodURI)
         Assert.Equal("", vEnv.BasicAuthID)
     End Sub
 

@@ -10,7 +10,7 @@
 Public Module LicenseWebServer
 
     Public Sub Main(ByVal args As String())
-        Dim port As Integer = 18080
+        Dim port As Integer = 18093
         If args.Length > 0 Then port = Integer.Parse(args(0))
         Start(port)
         Console.WriteLine("licence web server stand-in: http://localhost:" & port.ToString & "/ (refuses every licence)")

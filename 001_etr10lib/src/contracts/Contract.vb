@@ -1321,7 +1321,7 @@ Namespace contracts
                 workSql.Append(pTableName)
                 workSql.Append(" WHERE " & LICENSE_FIELD_NAME & " = @p_license_code")
                 cmdParam = dbItem.setDbParameter(oUtil.DBtype, cmdParam, "p_target_license", pTargetLicense, True)
-                cmdParam = dbItem.setDbParameter(oUtil.DBtype, cmdParam, "p_license_code", pBaseLicense, True)
+                cmdParam = dbItem.setDbParameter(oUtil.DBtype, cmdParam, "p_license_code", pBaseLicense, False)
                 dbItem.executeSQL(pConn, workSql.ToString, cmdParam, Nothing, -1)
 
             Catch axe As appException
@@ -2392,11 +2392,11 @@ Namespace contracts
                 workSql.Append(LICENSE_FIELD_NAME)
                 workSql.Append("= @p_master_license")
                 cmdParam = dbItem.setDbParameter(oUtil.DBtype, Nothing, "p_license_code", pLicenseCode, True)
-                cmdParam = dbItem.setDbParameter(oUtil.DBtype, cmdParam, "p_master_license", newLicense, True)
+                cmdParam = dbItem.setDbParameter(oUtil.DBtype, cmdParam, "p_master_license", newLicense, False)
 
                 dbItem.executeSQL(pConn, workSql.ToString, cmdParam, Nothing, -1)
             Catch ex As Exception
-                If dbItem.reConnectDB(pConn, -1, -1, -1) = True Then
+                If pConn.State <> ConnectionState.Open AndAlso dbItem.reConnectDB(pConn, -1, -1, -1) = True Then
                     registerTable(pConn, pLicenseCode, pTemplateLicense, pTableName, pIsRefresh)
                 Else
                     Throw
