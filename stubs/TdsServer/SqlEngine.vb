@@ -586,7 +586,7 @@ Public Class SqlEngine
     End Function
 
     ''' <summary>CREATE TABLE: [type] brackets are dropped, an IDENTITY column becomes INTEGER PRIMARY KEY
-    ''' AUTOINCREMENT (when it is, or can be, the key) and the ON [PRIMARY] tail goes.</summary>
+    ''' AUTOINCREMENT (when it is, or can be, the key). ON [PRIMARY] tails went in Rewrite.</summary>
     Private Shared Function RewriteCreateTable(s As String) As String
         Dim open = s.IndexOf("("c)
         If open < 0 Then Return s
@@ -622,7 +622,7 @@ Public Class SqlEngine
                 If pkIdx >= 0 AndAlso Not inlinePk Then items.RemoveAt(pkIdx)
             End If
         End If
-        Return s.Substring(0, open + 1) & String.Join(", ", items) & ")"
+        Return s.Substring(0, open + 1) & String.Join(", ", items) & s.Substring(close)
     End Function
 
     '======================================================================== result sets
