@@ -219,6 +219,63 @@ Public Class etr10libTests
     End Sub
 
     <Fact>
+    Public Sub E5_contractInTheEtr10Database()
+        oUtil.DBtype = dbItem.DB_TYPE.SQLSV
+        oUtil.MdbFileName = "localhost\LSOFTETR10DB"
+        oUtil.DBUserName = "sa"
+        oUtil.DBSchemeName = "etr10_" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        oDbItem = New dbItems.sql.sqlDbItem(New List(Of dbModifies.dbModifyBase), Nothing, Nothing)
+        Dim vConn As Common.DbConnection = getDBConnection(Nothing, oUtil.MdbFileName, "", oSystemInfo.SystemName, oUtil.DBUserName, oUtil.DBSchemeName, 5)
+        oDbItem.Conn = vConn
+        Try
+            For Each vLine As String In File.ReadAllLines(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "etr10.sql"))
+                If Not vLine.StartsWith("--") Then dbItem.executeSQL(vConn, vLine)
+            Next
+            dbItem.executeSQL(vConn, "INSERT INTO c_subject VALUES (11, N'算数'); INSERT INTO c_subject VALUES (21, N'数学'); INSERT INTO c_subject VALUES (31, N'数学Ⅰ')")
+            dbItem.executeSQL(vConn, "INSERT INTO m_config VALUES ('master', 'C:\lsdt', 'C:\materials')")
+            dbItem.executeSQL(vConn, "INSERT INTO t_contract (init_key, id, passwd, name, trial_div, is_limited_student, dp, dj, dh, ej, student_only, [11], [21], [26], [27], [28]) " &
+                                     "VALUES ('KEY1', 'A0001', 'pw', N'青空中学校', 0, 0, 1, 1, 0, 1, 0, 1, 1, 0, 0, 0)")
+
+            Dim vSys As Contract = Contract.getNewContract(vConn, "KEY1", Today.AddYears(1), Today.AddYears(1).AddMonths(-1), 5, 201606)
+            Assert.Equal("A0001-pw", vSys.LicenseCode)
+            vSys.saveToTable()
+            vSys.setCreateDate(vConn, "KEY1")
+            oSys = vSys
+
+            Dim vFromDB As Contract = Contract.getSysFromDB(vConn, "A0001-pw")
+            Assert.Equal("青空中学校", vFromDB.UserInfo("Name"))
+            Assert.Equal(Today.AddYears(1).ToString("yyyy/MM/dd", Globalization.CultureInfo.InvariantCulture), vFromDB.getLimitedDate())
+            Assert.True(Contract.hasContract(vConn, "A0001-pw", Contract.HAS_CONTRACT.DJ))
+            Assert.False(Contract.hasContract(vConn, "A0001-pw", Contract.HAS_CONTRACT.DH))
+            Assert.True(Contract.hasMasterRecord(vConn))
+            Assert.Equal(Contract.AUTH_RESULTS.OK, vSys.getDBmatchStatus())
+            Assert.Equal(1, dbItem.getRecordCount(vConn, "t_contract", "init_key = 'KEY1' AND created IS NOT NULL"))
+
+            Contract.registerTable(vConn, "A0001-pw", "", "m_config")
+            Assert.True(Contract.getIsExistsMyLicense(vConn, "A0001-pw", "m_config"))
+            Contract.duplicateTableByLicense(vConn, "m_config", "A0001-pw", "B0002-pw")
+            Assert.True(Contract.isEntried(vConn, "B0002-pw", "m_config"))
+
+            vSys.restructSubject(vConn, False)
+            Assert.Equal(2, dbItem.getRecordCount(vConn, "m_subject", "license_code = 'A0001-pw'"))
+
+            ' A child takes its units and subjects from the master contract of the database it joins.
+            Dim vChild As Contract = newContract(Contract.TRIAL_DIV.NotDemo, Today.AddYears(1))
+            vChild.setUsableContentsForChild(vConn)
+            Assert.Equal(1, vChild.ContractInfo(Contract.contract_DJ))
+            Assert.Equal(True, vChild.SubjectInfo(11))
+            Assert.Equal(False, vChild.SubjectInfo(12))
+
+            Assert.True(vSys.isConnectiveMDB(oUtil.MdbFileName, False))
+            Assert.True(vSys.isConnectiveForJudgeClient(oUtil.MdbFileName, False))
+            dbItem.executeSQL(vConn, "UPDATE t_contract SET sp_no = 4 WHERE is_master = 1")
+            Assert.Contains("サービスパック番号が異なります", Assert.ThrowsAny(Of Exception)(Function() vSys.isConnectiveMDB(oUtil.MdbFileName, False)).Message)
+        Finally
+            dbItem.Disconnect(vConn)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub E6_onlineCallsAreRefusedByTheStandIn()
         Dim vPort As Integer = getFreePort()
         Dim vServer As Net.HttpListener = LicenseWebServer.LicenseWebServer.Start(vPort)
