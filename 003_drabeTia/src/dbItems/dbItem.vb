@@ -944,11 +944,11 @@ Namespace dbItems
         Public Shared Sub DisconnectTemporaryConnection(ByVal pConn As DbConnection, ByVal pCore As core)
             ' Connections of any other type are ignored.
             If TypeOf pConn Is SqlServerCe.SqlCeConnection Then
-                sqlCeItem.DisconnectTemporaryConnection(pConn, pCore)
+                sqlCeItem.DisconnectTemporaryConnection(DirectCast(pConn, SqlServerCe.SqlCeConnection), pCore)
             ElseIf TypeOf pConn Is SqlClient.SqlConnection Then
                 sqlDbItem.DisconnectTemporaryConnection(pConn, pCore)
             ElseIf TypeOf pConn Is OleDb.OleDbConnection Then
-                oleDbItem.DisconnectTemporaryConnection(pConn, pCore)
+                oleDbItem.DisconnectTemporaryConnection(DirectCast(pConn, OleDb.OleDbConnection), pCore)
             End If
         End Sub
 
@@ -1015,7 +1015,7 @@ Namespace dbItems
                 Return sqlDbItem.isExistsColumn(pConn, pTableName, pColumnName)
             Else
                 If TypeOf pConn Is OleDb.OleDbConnection Then
-                    Return oleDbItem.isExistsColumn(pConn, pTableName, pColumnName)
+                    Return oleDbItem.isExistsColumn(DirectCast(pConn, OleDb.OleDbConnection), pTableName, pColumnName)
                 End If
             End If
             ' Unknown connection types report that the column does not exist.
