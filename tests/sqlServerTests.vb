@@ -2,9 +2,18 @@ Imports System.Data.Common
 Imports drabeTia.dbItems.sql
 
 ''' <summary>
+''' Reconnecting uses the details of the last sqlDbItem.Connect in the process (dbItem's shared fields),
+''' so these tests run while no other test class runs.
+''' </summary>
+<CollectionDefinition("dbItem shared connection details", DisableParallelization:=True)>
+Public Class sharedConnectionDetails
+End Class
+
+''' <summary>
 ''' drabeTia's SQL Server access against the stand-in that tests/run starts as localhost\LSOFTETR10DB;
 ''' each test works in a database of its own.
 ''' </summary>
+<Collection("dbItem shared connection details")>
 Public Class sqlServerTests
     Implements IDisposable
 
@@ -91,14 +100,12 @@ Public Class sqlServerTests
     Public Sub retryReconnectsAClosedConnection()
         ' A closed connection is opened again with the details of the last Connect, and the statement re-run.
         vConn.Close()
-        dbItem.vDBname = vDbName
         dbItem.executeSQLForReTry(vConn, "INSERT INTO m_item (id) VALUES (1)")
         Assert.Equal(ConnectionState.Open, vConn.State)
         Assert.Equal(1, dbItem.getRecordCount(vConn, "m_item"))
 
         ' A failing statement: re-run once on the new connection, then thrown.
         vConn.Close()
-        dbItem.vDBname = vDbName
         Dim vEx As Exception = Assert.ThrowsAny(Of Exception)(Sub() dbItem.executeSQLForReTry(vConn, "INSERT INTO nosuch VALUES (1)"))
         Assert.Contains("nosuch", vEx.Message)
         Assert.Equal(ConnectionState.Open, vConn.State)
