@@ -1,3 +1,5 @@
+Imports System.Reflection
+Imports Microsoft.Win32
 Imports velvevan
 
 ''' <summary>
@@ -11,6 +13,7 @@ Public Class velvevanTests
     Private ReadOnly vDrive As String = Path.Combine(Path.GetTempPath(), "velvevan." & Guid.NewGuid().ToString("N"))
     Private ReadOnly vSetupName As String = "velvevanTests." & Guid.NewGuid().ToString("N")
     Private ReadOnly vLbl As New Label
+    Private Const MEMBER As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Instance
 
     Public Sub New()
         Directory.CreateDirectory(vDrive)
@@ -36,6 +39,22 @@ Public Class velvevanTests
 
     Private Function onDrive(ByVal pPath As String) As String
         Return Path.Combine(vDrive, pPath.Replace("\", "/"))
+    End Function
+
+    ''' <summary>Runs pAction, closing each message box it shows; returns their texts.</summary>
+    Private Shared Function messages(ByVal pAction As Action) As List(Of String)
+        Dim vTexts As New List(Of String)
+        Using vTimer As New Timer With {.Interval = 100}
+            AddHandler vTimer.Tick, Sub()
+                                        For Each vBox As Form In Application.OpenForms.OfType(Of Form).Where(Function(f) f.GetType().Name = "MessageBoxForm" AndAlso f.Visible).ToList()
+                                            vTexts.Add(CStr(vBox.GetType().GetField("msgbox_text", MEMBER).GetValue(vBox)))
+                                            vBox.Close()
+                                        Next
+                                    End Sub
+            vTimer.Start()
+            pAction()
+        End Using
+        Return vTexts
     End Function
 
     <Fact>
@@ -135,7 +154,7 @@ Public Class velvevanTests
     Public Sub installRunsOnlyForANewerPackage()
         Dim vIsNewer = Function(pVer As String) As Boolean
                            InstallableProgramVer = pVer
-                           Return CBool(GetType(commandItem).GetMethod("getIsNewerProgram", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).Invoke(Nothing, Nothing))
+                           Return CBool(GetType(commandItem).GetMethod("getIsNewerProgram", BindingFlags.NonPublic Or BindingFlags.Static).Invoke(Nothing, Nothing))
                        End Function
         Directory.CreateDirectory(onDrive("Program Files"))
         Assert.True(vIsNewer("1.0.0"))
@@ -160,7 +179,7 @@ Public Class velvevanTests
                         materialPath = String.Empty
                         SystemMode = SYSTEM_MODE.unknown
                         Using vForm As New frmMain
-                            GetType(frmMain).GetMethod("getPublicFolderPath", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(vForm, Nothing)
+                            GetType(frmMain).GetMethod("getPublicFolderPath", MEMBER).Invoke(vForm, Nothing)
                         End Using
                         Return {LsdtPath, materialPath, SystemMode.ToString()}
                     End Function
@@ -192,6 +211,105 @@ Public Class velvevanTests
         ' a complete etr10data.cfg comes first
         File.WriteAllLines(onDrive("alranix\etr10data.cfg"), {"lsdt=E:\lsdt10", "materials=E:\資料10"}, vSjis)
         Assert.Equal({"E:\lsdt10", "E:\資料10", "etr10"}, vFind())
+    End Sub
+
+    <Fact>
+    Public Sub anUndecryptableTimeLimitRefusesTheRunAndSilentRunsIt()
+        ' velvevan.exe in a copy of the build output, beside setup.cfg, with a TimeLimit that fails to decrypt
+        Dim vSetup As String = Directory.CreateDirectory(onDrive("setup\data")).Parent.FullName
+        For Each vFile As String In Directory.GetFiles(AppDomain.CurrentDomain.BaseDirectory)
+            File.Copy(vFile, Path.Combine(vSetup, Path.GetFileName(vFile)))
+        Next
+        File.WriteAllText(onDrive("setup\data\a.txt"), "a")
+        File.WriteAllText(onDrive("setup\setup.cfg"), "DC,data,copied" & vbCrLf)
+        Dim vConfig As String = onDrive("setup\velvevan.exe.config")
+        File.WriteAllText(vConfig, File.ReadAllText(vConfig).Replace("<configuration>", "<configuration><appSettings><add key=""TimeLimit"" value=""undecryptable!"" /></appSettings>"))
+        Dim vRun = Function(pDrive As String, pArgs As String) As Process
+                       Dim vPsi As New ProcessStartInfo("mono", """" & vSetup & "/velvevan.exe""" & pArgs) With {.UseShellExecute = False}
+                       vPsi.EnvironmentVariables("SystemDrive") = Directory.CreateDirectory(onDrive(pDrive)).FullName
+                       vPsi.EnvironmentVariables("MONO_IOMAP") = "all"
+                       Return Process.Start(vPsi)
+                   End Function
+        Using vRefused As Process = vRun("refused", ""), vSilent As Process = vRun("silent", " /silent")
+            Dim vEnded As Boolean() = {vSilent.WaitForExit(60000), vRefused.WaitForExit(2000)}
+            For Each vProcess In {vRefused, vSilent}.Where(Function(p) Not p.HasExited)
+                vProcess.Kill()
+                vProcess.WaitForExit()
+            Next
+            Assert.Equal({True, False}, vEnded) ' the refused run waits at its message box
+            Assert.Equal("a", File.ReadAllText(onDrive("silent\copied\a.txt")))
+            Assert.False(Directory.Exists(onDrive("refused\copied")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub executeRunsAProgramWithItsArgumentsAndGuardsDatabasePrograms()
+        Dim vProgram As String = Path.Combine(Application.StartupPath, vSetupName, "MP5SV.exe")
+        File.WriteAllText(vProgram, "#!/bin/sh" & vbLf & "echo ""$@"" > '" & onDrive("ran.txt") & "'" & vbLf)
+        Process.Start("chmod", "+x """ & vProgram & """").WaitForExit()
+        Dim vRun = Function() messages(Sub() item("EX," & vSetupName & "\MP5SV.exe a b").Execute())
+
+        Assert.Equal({"必要なサービスがインストールされていない為、[MP5SV.exe]は実行できませんでした。"}, vRun())
+        Assert.False(File.Exists(onDrive("ran.txt")))
+
+        Dim vServer As String = onDrive("Program Files\" & REQUIRED_DB_ACCESS_EXE_NAME(5))
+        Directory.CreateDirectory(Path.GetDirectoryName(vServer))
+        File.WriteAllText(vServer, "")
+        Assert.Empty(vRun())
+        Assert.Equal("a b" & vbLf, File.ReadAllText(onDrive("ran.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub msiStepsRemoveThroughTheUninstallEntryAndInstallThroughMsiexec()
+        Dim vStubs As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../stubs"))
+        Dim vPath As String = Environment.GetEnvironmentVariable("PATH")
+        Dim vKey As String = REG_DEL_PACKAGE(0) & "\" & vSetupName
+        Using vEntry As RegistryKey = Registry.LocalMachine.CreateSubKey(vKey)
+            vEntry.SetValue("DisplayName", vSetupName)
+            vEntry.SetValue("UninstallString", "MsiExec.exe /X{12AB-34CD}")
+        End Using
+        File.WriteAllText(Path.Combine(Application.StartupPath, vSetupName, "pkg.msi"), "")
+        Environment.SetEnvironmentVariable("PATH", vStubs & "/cmd:" & vStubs & "/msiexec:" & vPath)
+        Try
+            For Each vCommand As String In {"MSIU", "MSII"}
+                Directory.CreateDirectory(onDrive("Program Files\alranix\old")) ' the installed program; each removes it
+                Assert.Empty(messages(Sub() item(vCommand & "," & vSetupName & "\pkg.msi," & vSetupName & ",alranix\old").Execute()))
+            Next
+        Finally
+            Environment.SetEnvironmentVariable("PATH", vPath)
+            Registry.LocalMachine.DeleteSubKeyTree(vKey)
+        End Try
+        Assert.Equal({"/q /x {12AB-34CD}", "/q /x {12AB-34CD}", "/i " & Application.StartupPath & "\" & vSetupName & "\pkg.msi"},
+                     File.ReadAllLines(onDrive("msiexec.log")).Select(Function(l) l.Substring(l.IndexOf(": ") + 2)))
+    End Sub
+
+    <Fact>
+    Public Sub finishLeavesTheErrorSummaryOnTheDesktopAndSaysSoUnlessSilent()
+        Dim vDesktop As String = Directory.CreateDirectory(onDrive("Desktop")).FullName
+        Dim vOldDesktop As String = Environment.GetEnvironmentVariable("XDG_DESKTOP_DIR")
+        ' the steps and the finish, as onIdle runs them once loading has parsed setup.cfg
+        Dim vFinish = Function(pSilent As Boolean, pLines As String()) As List(Of String)
+                          Using vForm As New frmMain
+                              For Each vField In {("vScripts", CObj(pLines.Select(AddressOf item).ToList())), ("vCanProcessing", CObj(True)), ("vIsSilent", CObj(pSilent))}
+                                  GetType(frmMain).GetField(vField.Item1, MEMBER).SetValue(vForm, vField.Item2)
+                              Next
+                              Return messages(Sub() GetType(frmMain).GetMethod("onIdle", MEMBER).Invoke(vForm, {Nothing, EventArgs.Empty}))
+                          End Using
+                      End Function
+        Dim vFailing As String() = {"FC," & vSetupName & "\data\missing.txt,missing.txt"}
+        Environment.SetEnvironmentVariable("XDG_DESKTOP_DIR", vDesktop)
+        Try
+            Assert.Equal({"セットアップが完了しました。"}, vFinish(False, {}))
+            Assert.Empty(vFinish(True, vFailing))
+            Assert.Empty(Directory.GetFiles(vDesktop))
+
+            Dim vMessage As String = vFinish(False, vFailing).Single()
+            Dim vSummary As String = Directory.GetFiles(vDesktop).Single()
+            Assert.Equal(errItems, File.ReadAllLines(vSummary, util.getEncoding(util.ENCODE_DIV.SJIS)))
+            Assert.Contains("[" & Path.GetFileName(vSummary) & "]", vMessage)
+        Finally
+            Environment.SetEnvironmentVariable("XDG_DESKTOP_DIR", vOldDesktop)
+        End Try
     End Sub
 
 End Class
