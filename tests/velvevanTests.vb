@@ -3,6 +3,14 @@ Imports Microsoft.Win32
 Imports velvevan
 
 ''' <summary>
+''' Message boxes and forms are not safe while other test classes open forms on other threads (Mono's
+''' modal loop walks Application.OpenForms), so the SystemDrive tests run while no other test class runs.
+''' </summary>
+<CollectionDefinition("SystemDrive", DisableParallelization:=True)>
+Public Class systemDrive
+End Class
+
+''' <summary>
 ''' velvevan's steps against a temporary folder that stands for the Windows drive (SystemDrive);
 ''' sources lie in a temporary folder beside the runner, as a setup's files lie beside velvevan.exe.
 ''' </summary>
@@ -41,14 +49,14 @@ Public Class velvevanTests
         Return Path.Combine(vDrive, pPath.Replace("\", "/"))
     End Function
 
-    ''' <summary>Runs pAction, closing each message box it shows; returns their texts.</summary>
+    ''' <summary>Runs pAction, answering each message box it shows; returns their texts.</summary>
     Private Shared Function messages(ByVal pAction As Action) As List(Of String)
         Dim vTexts As New List(Of String)
         Using vTimer As New Timer With {.Interval = 100}
             AddHandler vTimer.Tick, Sub()
-                                        For Each vBox As Form In Application.OpenForms.OfType(Of Form).Where(Function(f) f.GetType().Name = "MessageBoxForm" AndAlso f.Visible).ToList()
+                                        For Each vBox As Form In Application.OpenForms.OfType(Of Form).Where(Function(f) f.GetType().Name = "MessageBoxForm" AndAlso f.Visible AndAlso f.DialogResult = DialogResult.None).ToList()
                                             vTexts.Add(CStr(vBox.GetType().GetField("msgbox_text", MEMBER).GetValue(vBox)))
-                                            vBox.Close()
+                                            vBox.DialogResult = DialogResult.OK
                                         Next
                                     End Sub
             vTimer.Start()
@@ -217,7 +225,7 @@ Public Class velvevanTests
     Public Sub anUndecryptableTimeLimitRefusesTheRunAndSilentRunsIt()
         ' velvevan.exe in a copy of the build output, beside setup.cfg, with a TimeLimit that fails to decrypt
         Dim vSetup As String = Directory.CreateDirectory(onDrive("setup\data")).Parent.FullName
-        For Each vFile As String In Directory.GetFiles(AppDomain.CurrentDomain.BaseDirectory)
+        For Each vFile As String In Directory.GetFiles(AppDomain.CurrentDomain.BaseDirectory).Where(Function(f) f.EndsWith(".dll") OrElse f.Contains("velvevan.exe"))
             File.Copy(vFile, Path.Combine(vSetup, Path.GetFileName(vFile)))
         Next
         File.WriteAllText(onDrive("setup\data\a.txt"), "a")
