@@ -115,12 +115,14 @@ Public Class velvevanTests
 
     <Fact>
     Public Sub copyStepsCopyIntoTheirTargetsAndRecordFailures()
+        File.WriteAllText(Path.Combine(Application.StartupPath, vSetupName, "data", "README"), "readme")
         Using vBar As New ToolStripProgressBar, vStatus As New ToolStripLabel
             item("DC," & vSetupName & "\data,alranix\dc").Execute(vBar, vStatus)
             Assert.Equal(vBar.Maximum, vBar.Value)
         End Using
         Assert.True(Directory.Exists(onDrive("alranix\dc\sub\empty")))
         Assert.Equal("b", File.ReadAllText(onDrive("alranix\dc\sub\b.txt")))
+        Assert.Equal("readme", File.ReadAllText(onDrive("alranix\dc\README")))
 
         File.WriteAllText(onDrive("old.txt"), "old")
         File.SetAttributes(onDrive("old.txt"), FileAttributes.ReadOnly)
@@ -248,6 +250,27 @@ Public Class velvevanTests
             Assert.Equal("a", File.ReadAllText(onDrive("silent\copied\a.txt")))
             Assert.False(Directory.Exists(onDrive("refused\copied")))
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub aLoadErrorAfterSetupCfgIsReadRunsNoStep()
+        Dim vCfg As String = Path.Combine(Application.StartupPath, "setup.cfg")
+        Dim vCulture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        File.WriteAllText(vCfg, "DC," & vSetupName & "\data,copied" & vbCrLf)
+        File.WriteAllText(onDrive("services.txt"), "MSSQL$LSOFTETR10DB=StartPending") ' a service that cannot be started
+        RunToDate = Date.MaxValue
+        Using vForm As New frmMain
+            Dim vOnIdle As MethodInfo = GetType(frmMain).GetMethod("onIdle", MEMBER)
+            Try
+                Assert.StartsWith("エラーが発生しました。", messages(Sub() GetType(frmMain).GetMethod("frmMain_Load", MEMBER).Invoke(vForm, {Nothing, EventArgs.Empty})).Single())
+                Assert.Empty(messages(Sub() vOnIdle.Invoke(vForm, {Nothing, EventArgs.Empty})))
+            Finally
+                RemoveHandler Application.Idle, CType([Delegate].CreateDelegate(GetType(EventHandler), vForm, vOnIdle), EventHandler)
+                File.Delete(vCfg)
+                Threading.Thread.CurrentThread.CurrentCulture = vCulture
+            End Try
+        End Using
+        Assert.False(Directory.Exists(onDrive("copied")))
     End Sub
 
     <Fact>

@@ -453,7 +453,7 @@ Public Class commandItem
                 If vFileInfo.Exists AndAlso ((vFileInfo.Attributes And FileAttributes.ReadOnly) > 0) Then
                     vFileInfo.Attributes = vFileInfo.Attributes Xor FileAttributes.ReadOnly
                 End If
-                vIsDir = (vFileInfo.Extension = String.Empty)
+                vIsDir = IO.Directory.Exists(vFilePath)
                 vFileInfo = Nothing
 
                 If vIsDir Then

@@ -150,6 +150,7 @@ Public Class frmMain
         ' vIsQuit is set only when loading failed.
         If vIsQuit Then
             Me.Close()
+            Exit Sub
         End If
 
         If vIsInitializing Then Exit Sub
