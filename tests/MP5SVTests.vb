@@ -26,51 +26,83 @@ Public Class MP5SVTests
         Return Text.Encoding.Unicode.GetPreamble().Concat(Text.Encoding.Unicode.GetBytes(String.Join(vbCrLf, pLines))).ToArray()
     End Function
 
-    Private Shared Sub runProgram(ByVal pDrive As String)
+    ''' <summary>MP5scripts.zip beside MP5SV.exe, made with the program's password.</summary>
+    Private Shared Sub writeZip(ByVal ParamArray pEntries As (String, Byte())())
+        Dim vPassword As String = CStr(vProgram.GetType("MP5SV.modConst").GetField("UNZIP_SCRIPTS_PASSWD").GetRawConstantValue())
+        Using vOut As New ZipOutputStream(File.Create(Path.Combine(vExeDir, "MP5scripts.zip"))) With {.Password = vPassword}
+            For Each vEntry In pEntries
+                vOut.PutNextEntry(New ZipEntry(vEntry.Item1))
+                vOut.Write(vEntry.Item2, 0, vEntry.Item2.Length)
+            Next
+        End Using
+    End Sub
+
+    ''' <summary>Runs MP5SV.exe; False when it has not closed by itself in time (a message box is open).</summary>
+    Private Shared Function runProgram(ByVal pDrive As String, Optional ByVal pSeconds As Integer = 60) As Boolean
         Dim vPsi As New ProcessStartInfo("mono", """" & Path.Combine(vExeDir, "MP5SV.exe") & """") With {.UseShellExecute = False}
         vPsi.EnvironmentVariables("SystemDrive") = pDrive
         vPsi.EnvironmentVariables("MONO_IOMAP") = "all"
         Using vProcess As Process = Process.Start(vPsi)
-            If Not vProcess.WaitForExit(60000) Then
+            If Not vProcess.WaitForExit(pSeconds * 1000) Then
                 vProcess.Kill()
-                Assert.True(False, "MP5SV did not close by itself (a message box is open)")
+                Return False
             End If
         End Using
-    End Sub
+        Return True
+    End Function
 
     <Fact>
     Public Sub runsTheArchivedScriptsIntoEtr10OnlyWhereEtr10IsInstalled()
         Dim vId As String = Guid.NewGuid().ToString("N").Substring(0, 8)
         Dim vDrive As String = Path.Combine(Path.GetTempPath(), "mp5sv_" & vId)
-        Dim vZip As String = Path.Combine(vExeDir, "MP5scripts.zip")
-        Dim vPassword As String = CStr(vProgram.GetType("MP5SV.modConst").GetField("UNZIP_SCRIPTS_PASSWD").GetRawConstantValue())
-        Using vOut As New ZipOutputStream(File.Create(vZip)) With {.Password = vPassword}
-            For Each vEntry In {
-                ("mp5scripts/01_item.sql", script("CREATE TABLE item_" & vId & " (id int NOT NULL PRIMARY KEY, name nvarchar(20) NULL)",
-                                                 "INSERT INTO item_" & vId & " (id, name) VALUES (1, N'国語')", "GO", "",
-                                                 "INSERT INTO item_" & vId & " (id, name) VALUES (2, N'数学')")),
-                ("mp5scripts/02_note.sql", script("CREATE TABLE note_" & vId & " ([[CRLF]]id int NOT NULL,[[CRLF]]note nvarchar(20) NULL)",
-                                                 "INSERT INTO note_" & vId & " (id, note) VALUES (1, N'memo')"))}
-                vOut.PutNextEntry(New ZipEntry(vEntry.Item1))
-                vOut.Write(vEntry.Item2, 0, vEntry.Item2.Length)
-            Next
-        End Using
+        ' numbered scripts, each resting on the ones before it
+        writeZip(("mp5scripts/01_item.sql", script("CREATE TABLE item_" & vId & " (id int NOT NULL PRIMARY KEY, name nvarchar(20) NULL)",
+                                                   "INSERT INTO item_" & vId & " (id, name) VALUES (1, N'国語')", "GO", "",
+                                                   "INSERT INTO item_" & vId & " (id, name) VALUES (2, N'数学')")),
+                 ("mp5scripts/02_note.sql", script("CREATE TABLE note_" & vId & " ([[CRLF]]id int NOT NULL,[[CRLF]]note nvarchar(20) NULL)",
+                                                   "INSERT INTO note_" & vId & " (id, note) SELECT COUNT(*), N'memo' FROM item_" & vId)),
+                 ("mp5scripts/03_note.sql", script("INSERT INTO note_" & vId & " (id, note) SELECT COUNT(*) + 2, N'03' FROM note_" & vId)),
+                 ("mp5scripts/04_note.sql", script("INSERT INTO note_" & vId & " (id, note) SELECT COUNT(*) + 2, N'04' FROM note_" & vId)),
+                 ("mp5scripts/05_note.sql", script("INSERT INTO note_" & vId & " (id, note) SELECT COUNT(*) + 2, N'05' FROM note_" & vId)))
         Dim vConn As DbConnection = Nothing
         Try
             Directory.CreateDirectory(vDrive)
-            runProgram(vDrive)
+            Assert.True(runProgram(vDrive))
             vConn = connect()
             Assert.ThrowsAny(Of Exception)(Function() scalar(vConn, "SELECT COUNT(*) FROM item_" & vId))
 
             Directory.CreateDirectory(Path.Combine(vDrive, "Program Files", "alranix", "etr10"))
             File.WriteAllBytes(Path.Combine(vDrive, "Program Files", "alranix", "etr10", "etr10.exe"), New Byte() {})
-            runProgram(vDrive)
+            Assert.True(runProgram(vDrive), "MP5SV did not close by itself (a message box is open)")
             Assert.Equal("国語,数学", CStr(scalar(vConn, "SELECT name FROM item_" & vId & " WHERE id = 1")) & "," & CStr(scalar(vConn, "SELECT name FROM item_" & vId & " WHERE id = 2")))
-            Assert.Equal("memo", CStr(scalar(vConn, "SELECT note FROM note_" & vId & " WHERE id = 1")))
+            Assert.Equal({"memo", "03", "04", "05"}, Enumerable.Range(2, 4).Select(Function(i) CStr(scalar(vConn, "SELECT note FROM note_" & vId & " WHERE id = " & i))))
             Assert.False(Directory.Exists(Path.Combine(vDrive, "alranix", "tmp", "mp5scripts")))
         Finally
             If vConn IsNot Nothing Then dbItem.Disconnect(vConn)
-            File.Delete(vZip)
+            File.Delete(Path.Combine(vExeDir, "MP5scripts.zip"))
+            Directory.Delete(vDrive, True)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub anUndecodableSettingStopsTheStartAndRunsNoScript()
+        Dim vId As String = Guid.NewGuid().ToString("N").Substring(0, 8)
+        Dim vDrive As String = Path.Combine(Path.GetTempPath(), "mp5sv_" & vId)
+        Dim vConfig As String = Path.Combine(vExeDir, "MP5SV.exe.config")
+        Dim vOriginal As String = File.ReadAllText(vConfig)
+        Directory.CreateDirectory(Path.Combine(vDrive, "Program Files", "alranix", "etr10"))
+        File.WriteAllBytes(Path.Combine(vDrive, "Program Files", "alranix", "etr10", "etr10.exe"), New Byte() {})
+        writeZip(("mp5scripts/01_item.sql", script("CREATE TABLE blocked_" & vId & " (id int NOT NULL)")))
+        File.WriteAllText(vConfig, vOriginal.Replace("<configuration>", "<configuration><appSettings><add key=""InitContractURI"" value=""undecodable!"" /></appSettings>"))
+        Dim vConn As DbConnection = Nothing
+        Try
+            Assert.False(runProgram(vDrive, 10)) ' it waits at its message box
+            vConn = connect()
+            Assert.ThrowsAny(Of Exception)(Function() scalar(vConn, "SELECT COUNT(*) FROM blocked_" & vId))
+        Finally
+            If vConn IsNot Nothing Then dbItem.Disconnect(vConn)
+            File.WriteAllText(vConfig, vOriginal)
+            File.Delete(Path.Combine(vExeDir, "MP5scripts.zip"))
             Directory.Delete(vDrive, True)
         End Try
     End Sub

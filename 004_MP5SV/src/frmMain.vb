@@ -66,13 +66,10 @@ Public Class frmMain
 
         ' 'MP5scripts.zip'が、Appフォルダ内に存在するか否かを確認します。
         If Not System.IO.File.Exists(Application.StartupPath & "\" & SCRIPT_ZIP_PATH) Then
-            ' This propagates to frmMain_Load, which shows W001 and closes. The Idle handler below
-            ' is never registered, so no scripts run.
+            ' This propagates to frmMain_Load, which shows W001 and closes. The Idle handler is
+            ' registered only once loading has succeeded, so no scripts run.
             Throw New appException("W001", MessageBoxIcon.Warning, MessageBoxButtons.OK, oMsgInfo, Nothing, "", Nothing, Nothing, "")
         End If
-
-        ' イベントハンドラを登録します。
-        AddHandler Application.Idle, AddressOf onIdle
 
     End Sub
 
@@ -156,6 +153,9 @@ Public Class frmMain
 
             Me.Text = oSystemInfo.getAplTitle()
 
+            ' イベントハンドラを登録します。
+            AddHandler Application.Idle, AddressOf onIdle
+
         Catch vEx As appException
             vEx.showMessage(Nothing)
 
@@ -223,9 +223,10 @@ Public Class frmMain
         ' 展開処理を行います。
         extract(Application.StartupPath & "\" & SCRIPT_ZIP_PATH)
 
-        ' Every file in every subfolder is treated as a script and runs once, in the order
-        ' GetFiles returns.
+        ' Every file in every subfolder is treated as a script and runs once, in the order of
+        ' their paths by name, ignoring case, as Windows lists them.
         pPath.AddRange(System.IO.Directory.GetFiles(getWindowsDrive() & "\alranix\tmp\" & DATA_FOLDER_PATH, "*.*", SearchOption.AllDirectories))
+        pPath.Sort(StringComparer.OrdinalIgnoreCase)
 
         ' パスが１個も存在しない場合は、処理を終了します。
         If pPath.Count < 1 Then
