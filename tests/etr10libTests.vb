@@ -108,6 +108,27 @@ Public Class etr10libTests
     End Sub
 
     <Fact>
+    Public Sub aSystemFileThatCannotBeReadIsRestoredFromItsBackupOrReported()
+        Dim vBackedUp As Contract = newContract(Contract.TRIAL_DIV.NotDemo, Today.AddYears(1))
+        vBackedUp.isSetData(True)
+        vBackedUp.backup()
+        ' a System.vxd that decrypts to a contract without subjects
+        Dim vDamaged As Contract = newContract(Contract.TRIAL_DIV.NotDemo, Today.AddYears(1))
+        vDamaged.SubjectInfo.Clear()
+        vDamaged.isSetData(True)
+
+        Dim vRead As New Contract
+        Assert.Equal(Contract.AUTH_FILE_VERSION.Current, vRead.isGetData())
+        Assert.Equal(vBackedUp.LicenseCode, vRead.LicenseCode)
+
+        vDamaged.isSetData(True)
+        Directory.Delete(Path.Combine(vDir, "etrbk"), True)
+        Dim vResult As Contract.AUTH_FILE_VERSION
+        Assert.Equal({"システムファイルの読み込みに失敗しました。"}, velvevanTests.messages(Sub() vResult = New Contract().isGetData()))
+        Assert.Equal(Contract.AUTH_FILE_VERSION.IdentifyError, vResult)
+    End Sub
+
+    <Fact>
     Public Sub E3_authorisationRefusesOnThisMachine()
         Dim vSys As Contract = newContract(Contract.TRIAL_DIV.NotDemo, Today.AddYears(1))
         vSys.SecurityInfo(Contract.SYS_PRM_LASTACCESS) = Today.ToString("yyyy/MM/dd", Globalization.CultureInfo.InvariantCulture)

@@ -50,7 +50,7 @@ Public Class velvevanTests
     End Function
 
     ''' <summary>Runs pAction, answering each message box it shows; returns their texts.</summary>
-    Private Shared Function messages(ByVal pAction As Action) As List(Of String)
+    Friend Shared Function messages(ByVal pAction As Action) As List(Of String)
         Dim vTexts As New List(Of String)
         Using vTimer As New Timer With {.Interval = 100}
             AddHandler vTimer.Tick, Sub()

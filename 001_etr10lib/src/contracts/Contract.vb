@@ -351,6 +351,10 @@ Namespace contracts
                     Return AUTH_FILE_VERSION.Current
                 Else
                     If pIsRetry Then
+                        vUserInfo.Clear()
+                        vContractInfo.Clear()
+                        vSubjectInfo.Clear()
+                        vSecurityInfo.Clear()
                         recovery()
                         Return isGetData(False)
                     Else
@@ -2234,8 +2238,8 @@ Namespace contracts
 
         ''' <summary>ファイルを復元する</summary>
         Public Sub recovery()
-            If IO.File.Exists(util.getWindowsDrive() & "\etrbk\bak_etr10.vxd") = False Then Exit Sub
-            IO.File.Copy(util.getWindowsDrive() & "\etrbk\bak_etr10.vxd", oUtil.getVxdPath(False), True)
+            If IO.File.Exists(System.IO.Path.GetDirectoryName(oUtil.getVxdPath(True)) & "\etrbk\bak_etr10.vxd") = False Then Exit Sub
+            IO.File.Copy(System.IO.Path.GetDirectoryName(oUtil.getVxdPath(True)) & "\etrbk\bak_etr10.vxd", oUtil.getVxdPath(False), True)
         End Sub
 
 
