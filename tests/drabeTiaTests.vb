@@ -63,6 +63,8 @@ Public Class drabeTiaTests
                 Assert.Equal(New Date(2001, 2, 3), dbItem.getDateTimeField(vDr, "born", False))
                 Assert.Equal("none", dbItem.getStringField(vDr, "note", True, "none"))
             End Using
+            Assert.True(dbItem.getIsExists(vConn, "m_user", "id = 7"))
+            Assert.False(dbItem.getIsExists(vConn, "m_user", "id = 8"))
         Finally
             dbItem.Disconnect(vConn)
             File.Delete(vPath)

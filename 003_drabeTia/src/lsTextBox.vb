@@ -1,6 +1,7 @@
 ''' <summary>
-''' On Enter the whole text is selected, so typing replaces the old entry. With IsFocusNextByEnter,
-''' Return moves to the next tab stop and Shift+Return to the previous one. A Parent is required.
+''' On Enter the whole text is selected while IsFocusAndSelection is True (the default), so typing
+''' replaces the old entry. With IsFocusNextByEnter, Return moves to the next tab stop and
+''' Shift+Return to the previous one. A Parent is required.
 ''' </summary>
 Public Class lsTextBox
     Inherits System.Windows.Forms.TextBox
@@ -90,7 +91,7 @@ Public Class lsTextBox
     '--------------------------------------------------------------------------------
     Private Sub lsTextBox_Enter(sender As Object, e As System.EventArgs) Handles Me.Enter
         ' コントロール内のテキストを全選択する
-        Me.SelectAll()
+        If vIsFocusAndSelection Then Me.SelectAll()
     End Sub
 
     '--------------------------------------------------------------------------------

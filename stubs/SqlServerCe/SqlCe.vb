@@ -2,7 +2,7 @@
 ' cannot have it. Only the members that drabeTia's sqlCeItem and dbItem call, handing the
 ' work to SQLite through Mono.Data.Sqlite: the Data Source of the connection string is the
 ' database file, which must exist. INFORMATION_SCHEMA.TABLES, COLUMNS and INDEXES are temporary
-' views built from SQLite's catalog.
+' views built from SQLite's catalog; SELECT TOP n becomes SQLite's LIMIT n.
 
 Public Class SqlCeConnection
     Inherits DbConnection
@@ -283,6 +283,9 @@ Public Class SqlCeCommand
         End If
         Dim vCmd As SqliteCommand = vConn.Inner.CreateCommand()
         vCmd.CommandText = CommandText.Replace("INFORMATION_SCHEMA.", "INFORMATION_SCHEMA_")
+        ' SELECT [DISTINCT] TOP n ... becomes ... LIMIT n.
+        Dim vTop As Match = Regex.Match(vCmd.CommandText, "^(\s*SELECT\s+(?:DISTINCT\s+)?)TOP\s*\(?\s*(\d+)\s*\)?\s*", RegexOptions.IgnoreCase)
+        If vTop.Success Then vCmd.CommandText = vTop.Groups(1).Value & vCmd.CommandText.Substring(vTop.Length) & " LIMIT " & vTop.Groups(2).Value
         If DbTransaction IsNot Nothing Then vCmd.Transaction = DirectCast(DbTransaction, SqlCeTransaction).Inner
         For Each vParam As DbParameter In vParameters
             vCmd.Parameters.AddWithValue(vParam.ParameterName, If(vParam.Value Is Nothing, DBNull.Value, vParam.Value))
