@@ -156,6 +156,9 @@ Public Class drabeTiaTests
             End Using
             Assert.Equal("two words", File.ReadAllText(vScript & ".out").Trim())
             Assert.Equal(util.APL_RETURN_CODE.NotFound, CType(util.getProcessExitCode(vScript & ".none", ""), util.APL_RETURN_CODE))
+            Assert.Equal(util.APL_RETURN_CODE.NotFound, CType(util.getRunningProcessCode(vScript & ".none", "", False), util.APL_RETURN_CODE))
+            Assert.Equal(3, util.getRunningProcessCode(vScript, "x", False, True))
+            Assert.Equal(util.APL_RETURN_CODE.NormalEnd, CType(util.getRunningProcessCode("/bin/sleep", "3", False), util.APL_RETURN_CODE))
         Finally
             File.Delete(vScript)
             File.Delete(vScript & ".out")
@@ -216,6 +219,9 @@ Public Class drabeTiaTests
             New dbItems.sql.dbModifyItem(dbModifies.dbModifyBase.TARGET_OBJECT.ColumnExists, "m_item", "note", Nothing, New List(Of String) From {"ALTER TABLE m_item ADD note nvarchar(20)"})}
         Dim vConn As Common.DbConnection = dbItems.sqlce.sqlCeItem.Connect(Nothing, vPath, "", "TEST", vModifies)
         Try
+            ' A schema update that fails is reported, not dropped.
+            Dim vFailing As New ArrayList From {New dbItems.sql.dbModifyItem(dbModifies.dbModifyBase.TARGET_OBJECT.TableExists, "m_bad", "", New List(Of String) From {"CREATE TABLE m_bad (id nosuchtype("}, Nothing)}
+            Assert.ThrowsAny(Of Exception)(Function() dbItems.sqlce.sqlCeItem.Connect(Nothing, vPath, "", "TEST", vFailing))
             Assert.Equal({"id", "name", "note"}, dbItem.getFieldNames(vConn, "m_item"))
             Assert.True(dbItem.isExistsColumn(vConn, "m_item", "note"))
             Assert.False(dbItem.isExistsColumn(vConn, "m_item", "nope"))
@@ -237,22 +243,26 @@ Public Class drabeTiaTests
         Dim vInfo As New systemInfoItem("SYS", "アプリ", vProduction, "1.0", "", "", Nothing, "")
         Dim vUtil As New frmUtil("General", "Forms", Nothing, New themeItem(1, "t", Color.LightSteelBlue.ToArgb(), 0, 0, 0, 11, True), vInfo, 1000)
         Try
-            Using vForm As New Form With {.Name = "frmList", .Size = New Size(500, 300)}, vList As New lsListView With {.Name = "lvMain"}
-                vForm.Controls.Add(vList)
+            Using vForm As New Form With {.Name = "frmList", .Size = New Size(500, 300)}, vList As New lsListView With {.Name = "lvMain"}, vPlain As New ListView With {.Name = "lvPlain"}
+                vForm.Controls.AddRange({vList, vPlain})
                 vList.Columns.Add("a", 60)
                 vList.Columns.Add("b", 90)
                 vList.Items.Add("x")
+                vPlain.Columns.Add("c", 70)
+                vPlain.Items.Add("y")
                 vForm.Show()
                 vForm.Size = New Size(420, 260)
                 Assert.False(vUtil.FinalizeForm(vForm, New FormClosingEventArgs(CloseReason.UserClosing, False)))
             End Using
-            Using vForm As New Form With {.Name = "frmList"}, vList As New lsListView With {.Name = "lvMain"}
-                vForm.Controls.Add(vList)
+            Using vForm As New Form With {.Name = "frmList"}, vList As New lsListView With {.Name = "lvMain"}, vPlain As New ListView With {.Name = "lvPlain"}
+                vForm.Controls.AddRange({vList, vPlain})
                 vList.Columns.Add("a", 10)
                 vList.Columns.Add("b", 10)
+                vPlain.Columns.Add("c", 10)
                 vUtil.InitializeForm(Nothing, "", vForm, "一覧", True)
                 Assert.Equal(New Size(420, 260), vForm.Size)
                 Assert.Equal({60, 90}, vList.Columns.Cast(Of ColumnHeader).Select(Function(c) c.Width).ToArray())
+                Assert.Equal(70, vPlain.Columns(0).Width)
                 Assert.Equal("【一覧】 アプリ 1.0", vForm.Text)
                 Assert.Equal(Color.LightSteelBlue.ToArgb(), vForm.BackColor.ToArgb())
             End Using
@@ -333,6 +343,14 @@ Public Class drabeTiaTests
     End Sub
 
     <Fact>
+    Public Sub substringByTagLooksForTheEndAfterTheStart()
+        Assert.Equal("x", util.SubstringByTag("<a>x</a>", "<a>", "</a>", False))
+        Assert.Equal("<a>x</a>", util.SubstringByTag("<a>x</a>", "<a>", "</a>", True))
+        Assert.Equal("b", util.SubstringByTag("|a|b|", "a|", "|", False))
+        Assert.Equal("|x|", util.SubstringByTag("|x|", "|", "|", True))
+    End Sub
+
+    <Fact>
     Public Sub roundDownTruncatesTowardZero()
         Assert.Equal(0.29, util.ToRoundDown(0.29, 2))
         Assert.Equal(4.35, util.ToRoundDown(4.35, 2))
@@ -397,6 +415,7 @@ Public Class drabeTiaTests
             vList.ShowSwitchKeepLine = True
             Dim vMenu As ToolStripItem = vList.ContextMenuStrip.Items(0)
             Assert.Equal("チェック状態を保持する(&K)", vMenu.Text)
+            vList.ContextMenuStrip.Items.Add(New ToolStripSeparator)
             vList.KeepLineStatus = True
             Assert.Equal("チェック状態を保持しない(&K)", vMenu.Text)
             vList.Items(0).Selected = True
@@ -424,6 +443,47 @@ Public Class drabeTiaTests
             Assert.Equal(Color.Navy, vList.Items(0).BackColor)
             Assert.Equal(Color.Black, vList.Items(1).ForeColor)
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub gridRowsMoveAboveTheNewRow()
+        Using vForm As New Form, vGrid As New lsDataGridView
+            vForm.Controls.Add(vGrid)
+            vForm.Show()
+            vGrid.Columns.Add("n", "n")
+            For Each vName As String In {"a", "b", "c"}
+                vGrid.Rows.Add(vName)
+            Next
+            vGrid.ClearSelection()
+            vGrid.Rows(1).Selected = True
+            Assert.Equal(lsDataGridView.ROWMOVE_RESULT.MovedDown, vGrid.moveRowItem(lsDataGridView.RowMoveDirection.Down))
+            ' the last row holding data stays above the row for a new entry
+            vGrid.ClearSelection()
+            vGrid.Rows(2).Selected = True
+            Assert.Equal(lsDataGridView.ROWMOVE_RESULT.NotMoved, vGrid.moveRowItem(lsDataGridView.RowMoveDirection.Down))
+            Assert.Equal({"a", "c", "b", Nothing}, vGrid.Rows.Cast(Of DataGridViewRow).Select(Function(r) CStr(r.Cells(0).Value)).ToArray())
+        End Using
+    End Sub
+
+End Class
+
+''' <summary>util's folders lie under SystemDrive, which the classes of the SystemDrive collection set in turn.</summary>
+<Collection("SystemDrive")>
+Public Class drabeTiaDriveTests
+
+    <Fact>
+    Public Sub temporaryFilesAreDeletedInTheTempFolderUnderTheDrive()
+        Dim vDrive As String = Path.Combine(Path.GetTempPath(), "drabeTia." & Guid.NewGuid().ToString("N"))
+        Dim vTmp As String = Directory.CreateDirectory(Path.Combine(vDrive, "alranix", "tmp")).FullName
+        File.WriteAllText(Path.Combine(vTmp, "work.txt"), "w")
+        Environment.SetEnvironmentVariable("SystemDrive", vDrive)
+        Try
+            Dim vUtil As New util With {.MdbFolder = "alranix", .TempFolder = "tmp"}
+            vUtil.deleteTemporaryFiles(Nothing)
+            Assert.Empty(Directory.GetFiles(vTmp))
+        Finally
+            Directory.Delete(vDrive, True)
+        End Try
     End Sub
 
 End Class

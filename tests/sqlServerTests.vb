@@ -79,6 +79,7 @@ Public Class sqlServerTests
         Assert.Equal(2, dbItem.getRecordCount(vConn, "m_item"))
         Assert.Equal(1, dbItem.getRecordCount(vConn, "m_item", "name = @name", "", vParams))
         Assert.True(dbItem.getIsExists(vConn, "m_item", "name = @name", "", vParams))
+        Assert.Equal(1, dbItem.getRecordCount(vConn, "m_item", "name = @name", "", vParams))
         Assert.False(dbItem.getIsExists(vConn, "m_item", "id = 99"))
         Assert.Equal({"id", "name", "price", "born", "active", "big", "note"}, dbItem.getFieldNames(vConn, "m_item"))
         Assert.Null(dbItem.getFieldNames(vConn, "nosuch"))
@@ -100,7 +101,7 @@ Public Class sqlServerTests
     Public Sub retryReconnectsAClosedConnection()
         ' A closed connection is opened again with the details of the last Connect, and the statement re-run.
         vConn.Close()
-        dbItem.executeSQLForReTry(vConn, "INSERT INTO m_item (id) VALUES (1)")
+        dbItem.executeSQLForReTry(vConn, "INSERT INTO m_item (id) VALUES (@id)", dbItem.setDbParameter(vConn, Nothing, "@id", 1))
         Assert.Equal(ConnectionState.Open, vConn.State)
         Assert.Equal(1, dbItem.getRecordCount(vConn, "m_item"))
 

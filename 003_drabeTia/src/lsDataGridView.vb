@@ -481,7 +481,7 @@ Public Class lsDataGridView
                 rtn = ROWMOVE_RESULT.MovedUp
 
             Else
-                If CType(dt(dt.Count - 1), DataGridViewRow).Index >= Me.Rows.Count - 1 Then Return ROWMOVE_RESULT.NotMoved
+                If CType(dt(dt.Count - 1), DataGridViewRow).Index >= If(Me.NewRowIndex < 0, Me.Rows.Count, Me.NewRowIndex) - 1 Then Return ROWMOVE_RESULT.NotMoved
 
                 ' Processed bottom to top for the same reason; rows 4 and 5 become 5 and 6.
                 For itemIndex = dt.Count - 1 To 0 Step -1

@@ -58,7 +58,7 @@ Public Class lsListView
                 End If
 
                 If isAppendedKeepCheckMenu(Me) Then
-                    Dim mnuItem As ToolStripMenuItem
+                    Dim mnuItem As ToolStripItem
                     For Each mnuItem In Me.ContextMenuStrip.Items
                         If mnuItem.Text = vKeepMenu OrElse mnuItem.Text = vUnKeepMenu Then
                             setLsListViewMenu(mnuItem, vIsKeepLineStatus)
@@ -761,10 +761,10 @@ Public Class lsListView
     End Sub
 
     Public Sub removeSwitchKeepLineMenu(ByVal pUnKeep As String, ByVal pKeep As String)
-        Dim mnuKeepLine As ToolStripMenuItem
+        Dim mnuKeepLine As ToolStripItem
 
         If isAppendedKeepCheckMenu(Me) Then
-            Dim vTarget As List(Of ToolStripMenuItem) = New List(Of ToolStripMenuItem)
+            Dim vTarget As List(Of ToolStripItem) = New List(Of ToolStripItem)
             ' Matches are gathered first because items cannot be removed from the collection while
             ' it is being enumerated.
             For Each mnuKeepLine In Me.ContextMenuStrip.Items
@@ -791,9 +791,9 @@ Public Class lsListView
             Return False
         End If
 
-        Dim mnuKeepLine As ToolStripMenuItem
+        Dim mnuKeepLine As ToolStripItem
 
-        ' Every item in the strip must be a ToolStripMenuItem, the type of the loop variable.
+        ' Separators and other items of the strip are looked at by their text too.
         For Each mnuKeepLine In pList.ContextMenuStrip.Items
             If mnuKeepLine.Text = vKeepMenu OrElse mnuKeepLine.Text = vUnKeepMenu Then
                 Return True

@@ -124,10 +124,9 @@ Public Class util
     End Property
     Public Property TempFolder() As String
         Get
-            ' Built from the raw field, unlike ImageFolder, so no system drive is prefixed here.
-            ' With both fields empty this is "\", the root of the current drive, and
-            ' deleteTemporaryFiles deletes every file in this folder.
-            Return vMdbFolder & PATH_SEPARATOR & vTmpFolder
+            ' Lies under MdbFolder, so the system drive is prefixed when both are relative. An
+            ' unset folder gives "", and deleteTemporaryFiles then deletes no working file.
+            Return getSuppliedPath(vTmpFolder, MdbFolder & PATH_SEPARATOR)
         End Get
         Set(ByVal pTempFolder As String)
             vTmpFolder = pTempFolder
@@ -364,11 +363,14 @@ Public Class util
                     psi.UseShellExecute = False
                 End If
                 ' ExitCode can be read only after the process has exited, so with isWait False a
-                ' still-running program makes it throw.
+                ' program that still runs gives 0, as an instance already running does.
                 Using p As Process = Process.Start(psi)
                     If isWait Then p.WaitForExit()
-                    Return p.ExitCode
+                    Return If(p.HasExited, p.ExitCode, 0)
                 End Using
+            Else
+                ' -2 is the value of APL_RETURN_CODE.NotFound, as in getProcessExitCode.
+                Return -2
             End If
         Catch ex As Exception
             Throw ex
@@ -993,11 +995,9 @@ Public Class util
         If pEndTag = String.Empty Then
             e = pData.Length
         Else
-            ' The end tag is searched from the start of pData, so it must first occur after the
-            ' start position; otherwise e - s is negative and Substring throws. Example:
-            ' "<a>x</a>" with "<a>" and "</a>" gives "x", or the whole string when pWithTag is
-            ' True.
-            e = pData.IndexOf(pEndTag)
+            ' The end tag is searched after the start tag. Example: "<a>x</a>" with "<a>" and
+            ' "</a>" gives "x", or the whole string when pWithTag is True.
+            e = pData.IndexOf(pEndTag, If(pWithTag, s + pStartTag.Length, s))
             If e >= 0 AndAlso pWithTag Then e += pEndTag.Length
         End If
         If (e < 0) Then Return String.Empty
@@ -1180,20 +1180,24 @@ Public Class util
         Try
             '待ち受けのための、UDP通信のソケットを設定します。
             Dim socket As New System.Net.IPEndPoint(System.Net.IPAddress.Any, 0)
+            Dim resivedata As Byte()
             '実際の通信を行う、UDPClientを生成します。
-            Dim udp As New System.Net.Sockets.UdpClient(socket)
+            Using udp As New System.Net.Sockets.UdpClient(socket)
 
-            '今回待ち受けるのは48バイトです。
-            Dim content As Byte() = New Byte(47) {}
+                '今回待ち受けるのは48バイトです。
+                Dim content As Byte() = New Byte(47) {}
 
-            '今回は適当に11を入れておく。
-            content(0) = 11
+                '今回は適当に11を入れておく。
+                content(0) = 11
 
-            '設定したデータを送信します。
-            udp.Send(content, content.GetLength(0), "time.windows.com", 123)
+                '設定したデータを送信します。
+                udp.Send(content, content.GetLength(0), "time.windows.com", 123)
 
-            '反応があるまで、待ち続けます。
-            Dim resivedata As Byte() = udp.Receive(socket)
+                ' The reply is awaited for 5 seconds, as long as dbItem.COMMAND_TIME_OUT; then the
+                ' local clock is taken.
+                udp.Client.ReceiveTimeout = 5000
+                resivedata = udp.Receive(socket)
+            End Using
 
             '各種変数の定義。ややこしいときはテキトーに。
             '時刻一覧

@@ -745,14 +745,19 @@ Namespace dbItems
 
 
                 '情報を取得
-                Using iDr = iCmd.ExecuteReader
-                    If iDr.Read Then
-                        '一致するレコードが存在した場合、Trueを返す
-                        Return True
-                    Else
-                        Return False
-                    End If
-                End Using
+                Try
+                    Using iDr = iCmd.ExecuteReader
+                        If iDr.Read Then
+                            '一致するレコードが存在した場合、Trueを返す
+                            Return True
+                        Else
+                            Return False
+                        End If
+                    End Using
+                Finally
+                    ' Parameters are detached so the same list can be reused, as in getRecordCount.
+                    iCmd.Parameters.Clear()
+                End Try
 
             End Using
 
@@ -789,7 +794,12 @@ Namespace dbItems
                 End If
 
                 'SQLの実行
-                iCmd.ExecuteNonQuery()
+                Try
+                    iCmd.ExecuteNonQuery()
+                Finally
+                    ' Parameters are detached so that a re-run, or the caller, can add them again.
+                    iCmd.Parameters.Clear()
+                End Try
 
             End Using
 

@@ -275,8 +275,7 @@ Namespace dbItems
             End If
             tmpCnt += 1
         Loop
-        ' The control must be an lsListView, otherwise this cast throws.
-        Dim tmpLst As lsListView = CType(pItem, lsListView)
+        Dim tmpLst As ListView = CType(pItem, ListView)
         ' Saved widths are applied only when the stored count equals the list's current column
         ' count. Counting stops at the first missing index, so with keys for columns 0 to 4 a
         ' five-column list is restored, while a six-column list keeps its designer widths.
@@ -288,7 +287,7 @@ Namespace dbItems
             tmpCol.Width = CInt(reg.GetValue(String.Format("{0}_{1}_w", pItem.Name, i.ToString), tmpCol.Width))
         Next
         ' This is reached only when every saved width was applied.
-        tmpLst.IsAutoResizeColumns = False
+        If TypeOf tmpLst Is lsListView Then CType(tmpLst, lsListView).IsAutoResizeColumns = False
         Return pItem
     End Function
     ''' <summary>

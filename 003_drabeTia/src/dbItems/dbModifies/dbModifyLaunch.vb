@@ -9,12 +9,13 @@ Namespace dbItems.dbModifies
             Try
                 If pItems IsNot Nothing Then
                     ' Items run in list order. An exception stops all later items and is
-                    ' discarded, and a null list does nothing.
+                    ' passed on to the caller, and a null list does nothing.
                     For Each vItem As dbModifyBase In pItems
                         vItem.Execute(pConn)
                     Next
                 End If
             Catch ex As Exception
+                Throw
             End Try
         End Sub
     End Class
