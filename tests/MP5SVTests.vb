@@ -93,7 +93,7 @@ Public Class MP5SVTests
         Directory.CreateDirectory(Path.Combine(vDrive, "Program Files", "alranix", "etr10"))
         File.WriteAllBytes(Path.Combine(vDrive, "Program Files", "alranix", "etr10", "etr10.exe"), New Byte() {})
         writeZip(("mp5scripts/01_item.sql", script("CREATE TABLE blocked_" & vId & " (id int NOT NULL)")))
-        File.WriteAllText(vConfig, vOriginal.Replace("<configuration>", "<configuration><appSettings><add key=""InitContractURI"" value=""undecodable!"" /></appSettings>"))
+        File.WriteAllText(vConfig, vOriginal.Replace("<appSettings>", "<appSettings><add key=""InitContractURI"" value=""undecodable!"" />"))
         Dim vConn As DbConnection = Nothing
         Try
             Assert.False(runProgram(vDrive, 10)) ' it waits at its message box

@@ -243,10 +243,11 @@ Public Class frmMain
 
         frmUtil.showStatusMessage("データの準備中...", lbl)
 
-        ' Scripts run on the local named instance as sa, with schema etr10.
+        ' Scripts run on the local named instance as sa, with schema etr10. The password is the
+        ' SaPassword setting of MP5SV.exe.config.
         oUtil.DBtype = dbItem.DB_TYPE.SQLSV
         oUtil.MdbFileName = "localhost\LSOFTETR10DB"
-        oUtil.MdbPassword = "<sa-password>"
+        oUtil.MdbPassword = util.getAppSettingsString("SaPassword", "", "")
         oUtil.DBUserName = "sa"
         oUtil.DBSchemeName = "etr10"
 
