@@ -257,7 +257,12 @@ Public Class velvevanTests
         Dim vCfg As String = Path.Combine(Application.StartupPath, "setup.cfg")
         Dim vCulture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
         File.WriteAllText(vCfg, "DC," & vSetupName & "\data,copied" & vbCrLf)
-        File.WriteAllText(onDrive("services.txt"), "MSSQL$LSOFTETR10DB=StartPending") ' a service that cannot be started
+        ' etr10 installed, with a damaged SQL Server Compact database
+        Directory.CreateDirectory(onDrive("Program Files\Alranix\etr10"))
+        File.WriteAllText(onDrive("Program Files\Alranix\etr10\etr10.exe"), "")
+        Directory.CreateDirectory(onDrive("alranix"))
+        File.WriteAllText(onDrive("alranix\etr10.env"), "DBType=SQLCE")
+        File.WriteAllText(onDrive("alranix\etr10.sdf"), "not a database")
         RunToDate = Date.MaxValue
         Using vForm As New frmMain
             Dim vOnIdle As MethodInfo = GetType(frmMain).GetMethod("onIdle", MEMBER)
@@ -268,6 +273,7 @@ Public Class velvevanTests
                 RemoveHandler Application.Idle, CType([Delegate].CreateDelegate(GetType(EventHandler), vForm, vOnIdle), EventHandler)
                 File.Delete(vCfg)
                 Threading.Thread.CurrentThread.CurrentCulture = vCulture
+                dbItem.Disconnect(etr10lib.config.oDbItem.Conn)
             End Try
         End Using
         Assert.False(Directory.Exists(onDrive("copied")))
@@ -306,11 +312,13 @@ Public Class velvevanTests
                 Directory.CreateDirectory(onDrive("Program Files\alranix\old")) ' the installed program; each removes it
                 Assert.Empty(messages(Sub() item(vCommand & "," & vSetupName & "\pkg.msi," & vSetupName & ",alranix\old").Execute()))
             Next
+            ' a first install: no program folder yet, nothing to remove
+            Assert.Empty(messages(Sub() item("MSIQ," & vSetupName & "\pkg.msi,none,alranix\new").Execute()))
         Finally
             Environment.SetEnvironmentVariable("PATH", vPath)
             Registry.LocalMachine.DeleteSubKeyTree(vKey)
         End Try
-        Assert.Equal({"/q /x {12AB-34CD}", "/q /x {12AB-34CD}", "/i " & Application.StartupPath & "\" & vSetupName & "\pkg.msi"},
+        Assert.Equal({"/q /x {12AB-34CD}", "/q /x {12AB-34CD}", "/i " & Application.StartupPath & "\" & vSetupName & "\pkg.msi", "/qn /package " & Application.StartupPath & "\" & vSetupName & "\pkg.msi"},
                      File.ReadAllLines(onDrive("msiexec.log")).Select(Function(l) l.Substring(l.IndexOf(": ") + 2)))
     End Sub
 

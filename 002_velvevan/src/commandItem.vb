@@ -757,6 +757,7 @@ Public Class commandItem
         Catch vExcept As Exception
             MessageBox.Show("プログラムの実行中にエラーが発生しました。" + vbCrLf + vExcept.Message, "ｅトレ・ｅジャッジ セットアップ", MessageBoxButtons.OK, MessageBoxIcon.Error)
         Finally
+            If vExe IsNot Nothing Then vExe.Dispose()
             vExe = Nothing
         End Try
     End Sub
@@ -818,29 +819,28 @@ Public Class commandItem
                     Next
                 End If
                 Application.DoEvents()
-                If vIsExistsOldProgram Then
-                    ' Removal and reinstall happen only when getIsNewerProgram reports the
-                    ' package as newer.
-                    If getIsNewerProgram() Then
-                        unInstall()
-                        ' For MSIU only the removal runs.
-                        If Me.Command <> COMMAND_TYPE.Uninstall Then
-                            ' cmd's "start /wait" makes cmd.exe wait for msiexec.exe to
-                            ' finish, so WaitForExit here returns only once the package step
-                            ' is done. /MIN and Hidden keep the console out of sight. "/i"
-                            ' shows the full installer UI, "/qn" shows none and "/qb" shows
-                            ' basic progress.
-                            vInfo = New ProcessStartInfo("cmd.exe", "/c start /MIN /wait msiexec.exe " + vCmd + " " + util.getAppendedDoubleQuote(vSB.ToString(), False))
-                            vInfo.WindowStyle = ProcessWindowStyle.Hidden
-                            vExe = Process.Start(vInfo)
-                            vExe.WaitForExit()
-                        End If
+                ' Over an old program, removal and reinstall happen only when getIsNewerProgram
+                ' reports the package as newer; without one they always run.
+                If Not vIsExistsOldProgram OrElse getIsNewerProgram() Then
+                    unInstall()
+                    ' For MSIU only the removal runs.
+                    If Me.Command <> COMMAND_TYPE.Uninstall Then
+                        ' cmd's "start /wait" makes cmd.exe wait for msiexec.exe to
+                        ' finish, so WaitForExit here returns only once the package step
+                        ' is done. /MIN and Hidden keep the console out of sight. "/i"
+                        ' shows the full installer UI, "/qn" shows none and "/qb" shows
+                        ' basic progress.
+                        vInfo = New ProcessStartInfo("cmd.exe", "/c start /MIN /wait msiexec.exe " + vCmd + " " + util.getAppendedDoubleQuote(vSB.ToString(), False))
+                        vInfo.WindowStyle = ProcessWindowStyle.Hidden
+                        vExe = Process.Start(vInfo)
+                        vExe.WaitForExit()
                     End If
                 End If
             End If
         Catch vExcept As Exception
             MessageBox.Show("プログラムの実行中にエラーが発生しました。" + vbCrLf + vExcept.Message, "ｅトレ・ｅジャッジ セットアップ", MessageBoxButtons.OK, MessageBoxIcon.Error)
         Finally
+            If vExe IsNot Nothing Then vExe.Dispose()
             vExe = Nothing
         End Try
     End Sub
@@ -884,9 +884,11 @@ Public Class commandItem
                             If vRegResultKey.GetValue("DisplayName") IsNot Nothing AndAlso vRegResultKey.GetValue("DisplayName").ToString = vArg2 Then
                                 vCmd = CStr(vRegResultKey.GetValue("UninstallString"))
                                 vIsComplete = True
-                                Exit For
                             End If
+                            vRegResultKey.Close()
+                            If vIsComplete Then Exit For
                         Next
+                        vRegDelkey.Close()
                     End If
                     If vIsComplete Then
                         Exit For

@@ -124,11 +124,11 @@ Public Class frmMain
                     End If
                 Next
 
-                ' Running services and other states are left as they are. Any failure is rethrown,
-                ' and frmMain_Load shows it and quits.
+                ' Running and starting services and other states are left as they are. Any failure
+                ' is rethrown, and frmMain_Load shows it and quits.
                 If lFoundFlg Then
                     Select Case service.Status
-                        Case ServiceProcess.ServiceControllerStatus.Stopped, ServiceProcess.ServiceControllerStatus.StartPending
+                        Case ServiceProcess.ServiceControllerStatus.Stopped
                             service.Start()
                         Case ServiceProcess.ServiceControllerStatus.PausePending, ServiceProcess.ServiceControllerStatus.Paused
                             service.Continue()
@@ -206,7 +206,8 @@ Public Class frmMain
                                         MessageBoxButtons.OK, MessageBoxIcon.Exclamation,
                                         MessageBoxDefaultButton.Button1)
                     Catch ex As Exception
-
+                        MessageBox.Show("セットアップが完了しましたが、ファイルのインストール時にエラーが発生しました。" & vbCrLf & ex.Message,
+                                        "ｅトレ・ｅジャッジ セットアップ", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
                     End Try
                 Else
                     MessageBox.Show("セットアップが完了しました。", "ｅトレ・ｅジャッジ セットアップ",
@@ -372,9 +373,9 @@ Public Class frmMain
             ' This stops at the first blank line, as the script loop does. Keys below a blank line
             ' are not found.
             Do Until lLine = String.Empty
-                ' The key can match anywhere in the line, and the last matching line wins. Only
-                ' "key=" is removed, so "lsdt=D:\lsdt" gives "D:\lsdt".
-                If lLine.IndexOf(pDataName) >= 0 Then
+                ' The line must start with "key=", and the last matching line wins. Only "key=" is
+                ' removed, so "lsdt=D:\lsdt" gives "D:\lsdt".
+                If lLine.StartsWith(pDataName & "=") Then
                     lValue = lLine.Replace(pDataName & "=", String.Empty)
                 End If
                 lLine = sr.ReadLine
