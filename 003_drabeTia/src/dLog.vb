@@ -35,7 +35,7 @@ Public Class dLog
                 End If
             Else
                 Console.WriteLine(String.Format("{0} === NOT STARTED!", pMsg))
-                vSw.Start()
+                Restart()
             End If
         End If
     End Sub

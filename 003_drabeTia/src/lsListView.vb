@@ -735,6 +735,7 @@ Public Class lsListView
                     End If
                 End If
             End If
+            vLastWidth = Me.Width
         Catch ex As Exception
         End Try
     End Sub

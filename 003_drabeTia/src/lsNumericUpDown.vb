@@ -83,7 +83,7 @@ Public Class lsNumericUpDown
     Private Sub lsNumericUpDown_Enter(sender As Object, e As System.EventArgs) Handles Me.Enter
         ' コントロール内のテキストを全選択する
         'NumericUpDownの動作がおかしい為独自実装にて対応
-        Me.Select(0, Me.Value.ToString.Length)
+        Me.Select(0, Me.Text.Length)
     End Sub
 
     '--------------------------------------------------------------------------------

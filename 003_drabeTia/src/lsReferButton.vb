@@ -48,6 +48,7 @@ Public Class lsReferButton
         End Get
         Set(value As String)
             vText = value
+            MyBase.Text = value
         End Set
     End Property
 

@@ -147,6 +147,7 @@ Public Class networkItem
             'ｺｺをﾀｯﾌﾟらせないことが重要！！！
             Application.DoEvents()
         Loop
+        wc.Dispose()
 
         ' ダウンロード未完了なら、ファイルが作成されていればファイルを削除しておく。
         If Not (vDownloadStatus = DOWNLOAD_STATUS.Completed) Then
@@ -166,7 +167,8 @@ Public Class networkItem
 
     Private Sub onDownloadFileCompleted(ByVal sender As Object, ByVal e As AsyncCompletedEventArgs)
 
-        If e.Error Is Nothing Then
+        ' A cancelled download may also carry an error; it counts as cancelled.
+        If e.Error Is Nothing OrElse e.Cancelled Then
             If e.Cancelled Then
                 vDownloadStatus = DOWNLOAD_STATUS.Canceled
             Else

@@ -580,13 +580,11 @@ Public Class util
             ' Is there a public Dispose method?
             m = t.GetMember("Dispose", Reflection.MemberTypes.Method, _
                 Reflection.BindingFlags.IgnoreCase Or _
-                Reflection.BindingFlags.DeclaredOnly Or _
                 Reflection.BindingFlags.Instance Or _
                 Reflection.BindingFlags.Public)
-            ' Only a public Dispose declared on the runtime type itself is found, matched ignoring
-            ' case. One inherited from a base class is not found, and such an object is left
-            ' undisposed. A type with a public Dispose that does not implement IDisposable makes
-            ' the DirectCast throw.
+            ' A public Dispose of the type or one inherited from a base class, such as Process's, is
+            ' found, matched ignoring case. A type with a public Dispose that does not implement
+            ' IDisposable makes the DirectCast throw.
             If m.Length > 0 Then
                 ' Yes, dispose it.
                 DirectCast(p, System.IDisposable).Dispose()
@@ -689,6 +687,8 @@ Public Class util
             End If
             cntr += 1
         End While
+        pq.Dispose()
+        lps.Dispose()
     End Sub
     '
     '   TickCount
@@ -1170,6 +1170,7 @@ Public Class util
             0, 0, img.Width, img.Height, GraphicsUnit.Pixel, ia)
         '後始末
         g.Dispose()
+        ia.Dispose()
         Return bmp
     End Function
     '

@@ -191,6 +191,8 @@ Namespace dbItems
             Return False
         Catch ex As Exception
             MessageBox.Show("フォームクローズ時にエラーが発生しました。" & vbCrLf & ex.Message, "エラー", MessageBoxButtons.OK, MessageBoxIcon.Error)
+        Finally
+            If reg IsNot Nothing Then reg.Close()
         End Try
     End Function
     Public Sub saveLayout(ByVal pName As String, ByVal pItem As Control)
@@ -200,6 +202,7 @@ Namespace dbItems
         ' share one registry value.
         reg.SetValue(pItem.Name & "_w", CObj(pItem.Width.ToString), Microsoft.Win32.RegistryValueKind.String)
         reg.SetValue(pItem.Name & "_h", CObj(pItem.Height.ToString), Microsoft.Win32.RegistryValueKind.String)
+        reg.Close()
     End Sub
     Public Sub saveColumnWidthForListView(ByVal pName As String, ByVal pItem As Control)
         Dim reg As Microsoft.Win32.RegistryKey = Nothing
@@ -208,6 +211,7 @@ Namespace dbItems
         ' An empty list writes nothing, so widths saved on an earlier close stay in the registry
         ' and are restored next time.
         If tmpLst.Items.Count = 0 Then
+            reg.Close()
             Exit Sub
         End If
         For i As Integer = 0 To tmpLst.Columns.Count - 1
@@ -216,6 +220,7 @@ Namespace dbItems
             ' 2 of list X is stored as "X_2_w".
             reg.SetValue(String.Format("{0}_{1}_w", pItem.Name, i.ToString), CObj(tmpCol.Width.ToString), Microsoft.Win32.RegistryValueKind.String)
         Next
+        reg.Close()
     End Sub
     Public Enum CONTROL_TYPE
         ListView
@@ -263,6 +268,7 @@ Namespace dbItems
         ' A missing value keeps the current size. A stored string is converted with CInt.
         pItem.Width = CInt(reg.GetValue(pItem.Name & "_w", pItem.Width))
         pItem.Height = CInt(reg.GetValue(pItem.Name & "_h", pItem.Height))
+        reg.Close()
         Return pItem
     End Function
     Public Function loadColumnWidthForListView(ByVal pName As String, ByVal pItem As Control) As Control
@@ -280,12 +286,14 @@ Namespace dbItems
         ' count. Counting stops at the first missing index, so with keys for columns 0 to 4 a
         ' five-column list is restored, while a six-column list keeps its designer widths.
         If tmpCnt = 0 OrElse tmpCnt <> tmpLst.Columns.Count Then
+            reg.Close()
             Return pItem
         End If
         For i As Integer = 0 To tmpLst.Columns.Count - 1
             Dim tmpCol As ColumnHeader = tmpLst.Columns(i)
             tmpCol.Width = CInt(reg.GetValue(String.Format("{0}_{1}_w", pItem.Name, i.ToString), tmpCol.Width))
         Next
+        reg.Close()
         ' This is reached only when every saved width was applied.
         If TypeOf tmpLst Is lsListView Then CType(tmpLst, lsListView).IsAutoResizeColumns = False
         Return pItem

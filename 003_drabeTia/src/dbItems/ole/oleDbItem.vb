@@ -179,10 +179,12 @@ Namespace dbItems.ole
             End Try
 
             ' Schema updates run only after the open succeeded, against the newly opened
-            ' connection. A failure here is rethrown with the original message appended.
+            ' connection. A failure here closes the connection and is rethrown with the original
+            ' message appended.
             Try
                 dbItems.dbModifies.dbModifyLaunch.Execute(pConn, pDbModifies)
             Catch ex2 As Exception
+                pConn.Dispose()
                 Throw New Exception("データベースの更新に失敗しました。" & ex2.Message)
             End Try
 

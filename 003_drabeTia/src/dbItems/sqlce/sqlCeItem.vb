@@ -111,8 +111,14 @@ Namespace dbItems.sqlce
             Catch ex As Exception
                 Throw (New System.Exception("データベースへのログインに失敗しました。" & ex.Message))
             End Try
-            ' Schema updates run on the newly opened connection, as in oleDbItem.Connect.
-            If pDbModifies IsNot Nothing Then dbModifies.dbModifyLaunch.Execute(pConn, pDbModifies.Cast(Of dbModifies.dbModifyBase)().ToList())
+            ' Schema updates run on the newly opened connection, as in oleDbItem.Connect, which a
+            ' failure closes.
+            Try
+                If pDbModifies IsNot Nothing Then dbModifies.dbModifyLaunch.Execute(pConn, pDbModifies.Cast(Of dbModifies.dbModifyBase)().ToList())
+            Catch ex As Exception
+                pConn.Dispose()
+                Throw New Exception("データベースの更新に失敗しました。" & ex.Message)
+            End Try
 
             Return pConn
         End Function
