@@ -223,6 +223,11 @@ Public Class drabeTiaTests
             Dim vFailing As New ArrayList From {New dbItems.sql.dbModifyItem(dbModifies.dbModifyBase.TARGET_OBJECT.TableExists, "m_bad", "", New List(Of String) From {"CREATE TABLE m_bad (id nosuchtype("}, Nothing)}
             Assert.ThrowsAny(Of Exception)(Function() dbItems.sqlce.sqlCeItem.Connect(Nothing, vPath, "", "TEST", vFailing))
             Assert.Equal({"id", "name", "note"}, dbItem.getFieldNames(vConn, "m_item"))
+            ' Connecting again skips the existing table and column and adds only the new column.
+            vModifies.Add(New dbItems.sql.dbModifyItem(dbModifies.dbModifyBase.TARGET_OBJECT.ColumnExists, "m_item", "extra", Nothing, New List(Of String) From {"ALTER TABLE m_item ADD extra int"}))
+            dbItem.Disconnect(vConn)
+            vConn = dbItems.sqlce.sqlCeItem.Connect(Nothing, vPath, "", "TEST", vModifies)
+            Assert.Equal({"id", "name", "note", "extra"}, dbItem.getFieldNames(vConn, "m_item"))
             Assert.True(dbItem.isExistsColumn(vConn, "m_item", "note"))
             Assert.False(dbItem.isExistsColumn(vConn, "m_item", "nope"))
             ' A failing statement on an open connection is thrown at once, not retried without end.

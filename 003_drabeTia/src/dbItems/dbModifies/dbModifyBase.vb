@@ -122,10 +122,12 @@ Namespace dbItems.dbModifies
         ''' ﾃｰﾌﾞﾙ存在ﾁｪｯｸ
         ''' </summary>
         Public Shared Function isExistsTable(ByVal pConn As DbConnection, ByVal pTableName As String, ByVal pTarget As TARGET_OBJECT) As Boolean
-            ' For a connection that is not a SqlConnection the function falls through and returns
-            ' False, so Execute treats the table as missing and runs its scripts.
+            ' For a connection that is neither a SqlConnection nor a SqlCeConnection the function
+            ' falls through and returns False, so Execute treats the table as missing and runs its scripts.
             If TypeOf pConn Is SqlConnection Then
                 Return sql.dbModifyItem.isExistsTable(pConn, pTableName, pTarget)
+            ElseIf TypeOf pConn Is SqlServerCe.SqlCeConnection Then
+                Return (dbItem.getRecordCount(pConn, "INFORMATION_SCHEMA.TABLES", "TABLE_NAME = @p_name", "", sqlce.sqlCeItem.setDbParameter(New ArrayList, "@p_name", pTableName)) > 0)
             End If
         End Function
 
@@ -133,10 +135,12 @@ Namespace dbItems.dbModifies
         ''' ｶﾗﾑ存在ﾁｪｯｸ
         ''' </summary>
         Public Shared Function isExistsColumn(ByVal pConn As DbConnection, ByVal pTableName As String, ByVal pColumnName As String) As Boolean
-            ' Any connection other than a SqlConnection returns False here, which means Execute
-            ' runs the column scripts.
+            ' Any connection other than a SqlConnection or a SqlCeConnection returns False here,
+            ' which means Execute runs the column scripts.
             If TypeOf pConn Is SqlConnection Then
                 Return sql.dbModifyItem.isExistsColumn(pConn, pTableName, pColumnName)
+            ElseIf TypeOf pConn Is SqlServerCe.SqlCeConnection Then
+                Return sqlce.sqlCeItem.isExistsColumn(pConn, pTableName, pColumnName)
             End If
         End Function
 
