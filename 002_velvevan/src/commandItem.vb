@@ -516,7 +516,7 @@ Public Class commandItem
         Dim vRetryCount As Integer = 0
         Dim vFa As IO.FileAttributes = IO.FileAttributes.Normal
 
-        Dim vShowName As String = String.Empty
+        Dim vTargetDir As String = String.Empty
         Dim vTarget As String = String.Empty
 
         Try
@@ -538,9 +538,9 @@ Public Class commandItem
             ' Arg2 is always taken relative to the Windows drive here; unlike FileDelete, a
             ' rooted path is not checked for.
             vTarget = util.getWindowsDrive + "\" + vArg2
-            vShowName = IO.Path.GetDirectoryName(vTarget)
-            If IO.Directory.Exists(vShowName) = False Then
-                IO.Directory.CreateDirectory(vShowName)
+            vTargetDir = IO.Path.GetDirectoryName(vTarget)
+            If IO.Directory.Exists(vTargetDir) = False Then
+                IO.Directory.CreateDirectory(vTargetDir)
             End If
             If IO.File.Exists(vTarget) Then
                 ' For FC1 and DS lines an existing target is left untouched, and nothing is
@@ -693,7 +693,6 @@ Public Class commandItem
         Dim vTarget As String = String.Empty
         Dim vArgments As String = String.Empty
         Dim vExe As Process = Nothing
-        Dim vShowName As String = String.Empty
         Dim vSB As Text.StringBuilder = Nothing
         Dim vIsExists As Boolean = False
         Dim vIsAble As Boolean = False
@@ -766,7 +765,6 @@ Public Class commandItem
         Dim vTarget As String = String.Empty
         Dim vInfo As ProcessStartInfo = Nothing
         Dim vExe As Process = Nothing
-        Dim vSB As Text.StringBuilder = Nothing
         Dim vCmd As String = String.Empty
         Dim vSB_Show As Text.StringBuilder = Nothing
         Dim vErrRelationalPrograms As String = String.Empty
@@ -779,8 +777,6 @@ Public Class commandItem
                 vTarget = Application.StartupPath() + "\" + vArg1
             End If
 
-            vSB = New Text.StringBuilder()
-
             Select Case Me.Command
                 Case COMMAND_TYPE.Install
                     vCmd = "/i"
@@ -791,8 +787,6 @@ Public Class commandItem
                 Case COMMAND_TYPE.Uninstall
                     vCmd = "/uninstall"
             End Select
-
-            vSB.Append(vTarget)
 
             If IO.File.Exists(vTarget) Then
                 vSB_Show = New Text.StringBuilder()
@@ -808,12 +802,12 @@ Public Class commandItem
                     For Each vFolder As String In util.getAllProgramFilesPath()
                         If IO.Directory.Exists(vFolder + "\" + vArg3) Then
                             vIsExistsOldProgram = True
-                            vErrRelationalPrograms = isRunningRelationPrograms(vFolder & "\" & vArg3)
+                            vErrRelationalPrograms = getRunningRelationProgram(vFolder & "\" & vArg3)
                             While vErrRelationalPrograms <> String.Empty
                                 If MessageBox.Show("ｅトレ・ｅジャッジに関するプログラム(" & vErrRelationalPrograms & ")が起動しています。" & vbCrLf & "ｅトレ・ｅジャッジを終了させてから[OK]をクリックしてください。" & vbCrLf & vbCrLf & "インストールを中断する場合、[キャンセル]をクリックしてください。", "プログラム更新", MessageBoxButtons.OKCancel, MessageBoxIcon.Exclamation) = DialogResult.Cancel Then
                                     Exit Sub
                                 End If
-                                vErrRelationalPrograms = isRunningRelationPrograms(vFolder & "\" & vArg3)
+                                vErrRelationalPrograms = getRunningRelationProgram(vFolder & "\" & vArg3)
                             End While
                         End If
                     Next
@@ -830,7 +824,7 @@ Public Class commandItem
                         ' is done. /MIN and Hidden keep the console out of sight. "/i"
                         ' shows the full installer UI, "/qn" shows none and "/qb" shows
                         ' basic progress.
-                        vInfo = New ProcessStartInfo("cmd.exe", "/c start /MIN /wait msiexec.exe " + vCmd + " " + util.getAppendedDoubleQuote(vSB.ToString(), False))
+                        vInfo = New ProcessStartInfo("cmd.exe", "/c start /MIN /wait msiexec.exe " + vCmd + " " + util.getAppendedDoubleQuote(vTarget, False))
                         vInfo.WindowStyle = ProcessWindowStyle.Hidden
                         vExe = Process.Start(vInfo)
                         vExe.WaitForExit()
@@ -850,7 +844,7 @@ Public Class commandItem
     ''' of the same name counts, not only one started from this folder. Returns the first match,
     ''' or an empty string.
     ''' </summary>
-    Private Shared Function isRunningRelationPrograms(ByVal pBaseFolder As String) As String
+    Private Shared Function getRunningRelationProgram(ByVal pBaseFolder As String) As String
         If IO.Directory.Exists(pBaseFolder) Then
             For Each vFullPath As String In IO.Directory.GetFiles(pBaseFolder, "*.exe", IO.SearchOption.AllDirectories)
                 If Process.GetProcessesByName(IO.Path.GetFileNameWithoutExtension(vFullPath)).Count > 0 Then
@@ -994,13 +988,10 @@ Public Class commandItem
     ''' ProductVersion is taken as the installed version.
     ''' </summary>
     Private Shared Function getInstalledProgramVer() As String
-        Dim vExeInfo As FileVersionInfo = Nothing
-        Dim vInstallVer As String = String.Empty
         Try
             For Each vProgramFile As String In util.getAllProgramFilesPath()
                 If IO.File.Exists(vProgramFile + "\alranix\etr10\etr10.exe") Then
-                    vExeInfo = FileVersionInfo.GetVersionInfo(vProgramFile + "\alranix\etr10\etr10.exe")
-                    Return vExeInfo.ProductVersion
+                    Return FileVersionInfo.GetVersionInfo(vProgramFile + "\alranix\etr10\etr10.exe").ProductVersion
                 End If
             Next
             Return String.Empty

@@ -15,8 +15,7 @@ Public Class frmMain
         Dim lStrLine As String = String.Empty
         Try
             'コマンドライン解析
-            Dim lCmdArgs As String() = Environment.GetCommandLineArgs
-            For Each lStr In lCmdArgs
+            For Each lStr In Environment.GetCommandLineArgs
                 ' The option is compared without regard to case, and the first match ends the
                 ' scan.
                 If lStr.ToUpper() = COMMAND_OPT_SILENT.ToUpper() Then vIsSilent = True : Exit For
@@ -145,7 +144,7 @@ Public Class frmMain
     End Sub
 
     Private Sub onIdle(ByVal sender As Object, ByVal e As System.EventArgs)
-        Dim lingLine As String
+        Dim lErrLine As String
 
         ' vIsQuit is set only when loading failed.
         If vIsQuit Then
@@ -191,8 +190,8 @@ Public Class frmMain
                         '集計表書込み用StreamWriter宣言
                         Using lSummaryWriter As StreamWriter = New StreamWriter(lSummaryFileName, True, getEncoding(ENCODE_DIV.SJIS))
 
-                            For Each lingLine In errItems
-                                lSummaryWriter.WriteLine(lingLine)
+                            For Each lErrLine In errItems
+                                lSummaryWriter.WriteLine(lErrLine)
                             Next
 
                             lSummaryWriter.Flush()
