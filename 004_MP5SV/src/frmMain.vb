@@ -210,7 +210,7 @@ Public Class frmMain
     ''' *****************************************************************************
     Private Sub done()
 
-        Dim pPath As New List(Of String)
+        Dim vScriptPaths As New List(Of String)
 
         ' A folder left from an earlier run is removed so stale scripts are not executed.
         ' Otherwise only the parent is created for extraction.
@@ -225,11 +225,11 @@ Public Class frmMain
 
         ' Every file in every subfolder is treated as a script and runs once, in the order of
         ' their paths by name, ignoring case, as Windows lists them.
-        pPath.AddRange(System.IO.Directory.GetFiles(getWindowsDrive() & "\alranix\tmp\" & DATA_FOLDER_PATH, "*.*", SearchOption.AllDirectories))
-        pPath.Sort(StringComparer.OrdinalIgnoreCase)
+        vScriptPaths.AddRange(System.IO.Directory.GetFiles(getWindowsDrive() & "\alranix\tmp\" & DATA_FOLDER_PATH, "*.*", SearchOption.AllDirectories))
+        vScriptPaths.Sort(StringComparer.OrdinalIgnoreCase)
 
         ' パスが１個も存在しない場合は、処理を終了します。
-        If pPath.Count < 1 Then
+        If vScriptPaths.Count < 1 Then
             ' With an empty archive no connection is opened; onIdle shows W002 and closes.
             Throw New appException("W002", MessageBoxIcon.Warning, MessageBoxButtons.OK, oMsgInfo, Nothing, "", Nothing, Nothing, "")
         End If
@@ -239,7 +239,7 @@ Public Class frmMain
 
         Dim vPath As String
         ' The overall bar advances once per script file.
-        frmUtil.InitialProgress(pPath.Count, Me.pBarAll, 1, 0)
+        frmUtil.InitialProgress(vScriptPaths.Count, Me.pBarAll, 1, 0)
 
         frmUtil.showStatusMessage("データの準備中...", lbl)
 
@@ -265,7 +265,7 @@ Public Class frmMain
 
             ' All files share one connection; an exception from setData skips the remaining files
             ' and the cleanup.
-            For Each vPath In pPath
+            For Each vPath In vScriptPaths
 
                 ' 設定処理を呼び出します。
                 setData(oDbItem.Conn, vPath)
@@ -312,7 +312,7 @@ Public Class frmMain
     Private Sub setData(ByVal pConn As DbConnection, ByVal pPath As String)
         ' Runs one script file; each CRLF-separated line is one statement.
         Dim vStr As String = String.Empty
-        Dim vMaster As New List(Of String)
+        Dim vLines As New List(Of String)
         Dim vIdx As Integer = 0
         Dim vAllCount As Integer = 0
 
@@ -325,25 +325,25 @@ Public Class frmMain
             ' Files are read as UTF-16. A statement spanning lines must encode its breaks as
             ' [[CRLF]], because splitting happens before execution.
             Using vStrReader As New StreamReader(pPath, Encoding.Unicode)
-                vMaster.AddRange(Split(vStrReader.ReadToEnd, vbCrLf))
+                vLines.AddRange(Split(vStrReader.ReadToEnd, vbCrLf))
                 vStrReader.Close()
             End Using
 
             ' データ数が１件も取得できなかった場合は、エラーログを表示し、処理を終了する
-            If vMaster.Count < 1 Then
+            If vLines.Count < 1 Then
                 oMsgInfo.showMessage("E001", MessageBoxIcon.Error, MessageBoxButtons.OK, oMsgInfo, Nothing, "", Nothing, Nothing, "")
                 Exit Sub
             End If
 
             ' The maximum counts every line, including skipped ones, so the bar ends full.
-            drabeTia.dbItems.frmUtil.InitialProgress(vMaster.Count, pBarSection, 1, 0)
+            drabeTia.dbItems.frmUtil.InitialProgress(vLines.Count, pBarSection, 1, 0)
 
             drabeTia.dbItems.frmUtil.showStatusMessage("データの設定中... " & (pBarAll.Value + 1).ToString("#,##0") & " / " & pBarAll.Maximum.ToString("#,##0"), lbl)
             drabeTia.dbItems.frmUtil.showStatusMessage("処理中... " & System.IO.Path.GetFileName(pPath), tsl)
 
-            vAllCount = vMaster.Count
+            vAllCount = vLines.Count
 
-            For Each vStr In vMaster
+            For Each vStr In vLines
 
                 ' The counter refreshes every 10 lines: for 95 lines it shows 0, 10, …, 90.
                 If vIdx Mod 10 = 0 Then
