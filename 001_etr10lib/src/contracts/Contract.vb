@@ -1176,7 +1176,7 @@ Namespace contracts
                     sqlSB.Append("FROM c_subject ")
                     sqlSB.Append("WHERE subject_code IN ( ")
 
-                    If CInt(ContractInfo(contract_DP)) = 4 OrElse CInt(ContractInfo(contract_DP)) = 3 Then
+                    If CInt(ContractInfo(contract_DP)) = CONTRACT_DP_DETAIL.Junior6 OrElse CInt(ContractInfo(contract_DP)) = CONTRACT_DP_DETAIL.Junior3 Then
                         sqlSB.Append(SUBJECT_CODE_DPLA.ToString)
                         sqlSB.Append(",")
                         sqlSB.Append(SUBJECT_CODE_DPMA.ToString)
@@ -1207,13 +1207,13 @@ Namespace contracts
                                 End If
                             Else
                                 Dim isChkExtendedUnit As Boolean = False
-                                If CInt(workKey) >= SUBJECT_CODE_DPLA AndAlso CInt(workKey) <= 15 Then
+                                If CInt(workKey) >= SUBJECT_CODE_DPLA AndAlso CInt(workKey) <= subjects.DP_TO_NUM Then
                                     If oSys.getDPinfo() = Contract.CONTRACT_DP_DETAIL.None Then
                                         isChkExtendedUnit = isDpExtended
                                     End If
-                                ElseIf CInt(workKey) >= 21 AndAlso CInt(workKey) <= 25 Then
+                                ElseIf CInt(workKey) >= subjects.DJ_FROM_NUM AndAlso CInt(workKey) <= subjects.DJ_TO_NUM Then
                                     isChkExtendedUnit = isDjExtended
-                                ElseIf CInt(workKey) >= 31 AndAlso CInt(workKey) <= 53 Then
+                                ElseIf CInt(workKey) >= subjects.DH_FROM_NUM AndAlso CInt(workKey) <= subjects.DH_TO_NUM Then
                                     isChkExtendedUnit = isDHExtended
                                 End If
 
@@ -1683,8 +1683,8 @@ Namespace contracts
 
 
                 dp = getDPinfo()
-                If dp = 0 AndAlso getContract(HAS_CONTRACT.DP, False) <> String.Empty Then
-                    dp = 1
+                If dp = CONTRACT_DP_DETAIL.None AndAlso getContract(HAS_CONTRACT.DP, False) <> String.Empty Then
+                    dp = CONTRACT_DP_DETAIL.Standard
                 End If
                 pCmdParam = dbItem.setDbParameter(oUtil.DBtype, pCmdParam, "p_dp", dp, False)
 
@@ -2348,10 +2348,10 @@ Namespace contracts
             Dim workSql As System.Text.StringBuilder = Nothing
             Dim cmdParam As ArrayList = Nothing
             Dim i As Integer = 0
-            Dim newLicense As String = pTemplateLicense
+            Dim templateLicense As String = pTemplateLicense
 
-            If newLicense = String.Empty Then newLicense = MASTER_RECORD_LICENSE
-            If pLicenseCode = newLicense Then Exit Sub
+            If templateLicense = String.Empty Then templateLicense = MASTER_RECORD_LICENSE
+            If pLicenseCode = templateLicense Then Exit Sub
 
             Try
 
@@ -2396,7 +2396,7 @@ Namespace contracts
                 workSql.Append(LICENSE_FIELD_NAME)
                 workSql.Append("= @p_master_license")
                 cmdParam = dbItem.setDbParameter(oUtil.DBtype, Nothing, "p_license_code", pLicenseCode, True)
-                cmdParam = dbItem.setDbParameter(oUtil.DBtype, cmdParam, "p_master_license", newLicense, False)
+                cmdParam = dbItem.setDbParameter(oUtil.DBtype, cmdParam, "p_master_license", templateLicense, False)
 
                 dbItem.executeSQL(pConn, workSql.ToString, cmdParam, Nothing, -1)
             Catch ex As Exception
@@ -2614,18 +2614,18 @@ Namespace contracts
         End Sub
 
         Public Shared Function getUsableSubjects(ByVal pItem As Contract) As String
-            Dim sqlText As New System.Text.StringBuilder
+            Dim codeList As New System.Text.StringBuilder
             Dim subjectCount As Integer = 0
 
             For Each workCode As Integer In pItem.SubjectInfo.Keys
                 If CBool(pItem.SubjectInfo(workCode)) Then
-                    If subjectCount > 0 Then sqlText.Append(",")
-                    sqlText.Append(workCode.ToString)
+                    If subjectCount > 0 Then codeList.Append(",")
+                    codeList.Append(workCode.ToString)
                     subjectCount += 1
                 End If
             Next
 
-            Return sqlText.ToString
+            Return codeList.ToString
 
         End Function
 
@@ -2634,14 +2634,14 @@ Namespace contracts
         ''' <remarks>MDB用</remarks>
         Public Sub setUsableContentsForChild(ByRef pConn As Data.Common.DbConnection)
             Dim sqlText As New System.Text.StringBuilder
-            Dim workValue2 As Integer = 0
-            Dim workValue As Integer = 0
-            Dim wkSbj As Hashtable = Nothing
+            Dim currentValue As Integer = 0
+            Dim masterValue As Integer = 0
+            Dim newSubjectInfo As Hashtable = Nothing
             Dim allSubjects As String()
             Dim workSubjectCode As Integer = 0
             Dim workSubject As String
 
-            wkSbj = New Hashtable
+            newSubjectInfo = New Hashtable
             sqlText.Append("SELECT * FROM t_contract ")
             sqlText.Append("WHERE is_master = 1 ")
 
@@ -2651,37 +2651,37 @@ Namespace contracts
 
 
             ' 教科情報を作成する 
-            For Each prt As Integer In vSubjectInfo.Keys
-                wkSbj.Add(prt, False)
+            For Each subjectCode As Integer In vSubjectInfo.Keys
+                newSubjectInfo.Add(subjectCode, False)
             Next
 
-            vSubjectInfo = wkSbj
+            vSubjectInfo = newSubjectInfo
 
             Using dr As Data.Common.DbDataReader = dbItem.getDataReaderForReTry(pConn, sqlText.ToString, Nothing, Nothing, -1, -1, -1, -1)
                 While dr.Read
-                    workValue2 = CType(vContractInfo(contract_DP), Integer)
-                    workValue = dbItem.getIntField(dr, "dp", False, 0)
+                    currentValue = CType(vContractInfo(contract_DP), Integer)
+                    masterValue = dbItem.getIntField(dr, "dp", False, 0)
 
-                    If workValue2 = 0 Then
-                        vContractInfo(contract_DP) = workValue
+                    If currentValue = CONTRACT_DP_DETAIL.None Then
+                        vContractInfo(contract_DP) = masterValue
                     Else
-                        If workValue2 = CONTRACT_DP_DETAIL.Standard Then
-                        ElseIf workValue2 > workValue Then
+                        If currentValue = CONTRACT_DP_DETAIL.Standard Then
+                        ElseIf currentValue > masterValue Then
                             '小学生 全教科　>　小学生 簡易　となる場合
-                            vContractInfo(contract_DP) = workValue
+                            vContractInfo(contract_DP) = masterValue
                         End If
                     End If
 
-                    workValue2 = CType(vContractInfo(contract_DJ), Integer)
-                    workValue = dbItem.getIntField(dr, "dj", False, 0)
-                    If workValue2 = 0 Then
-                        vContractInfo(contract_DJ) = workValue
+                    currentValue = CType(vContractInfo(contract_DJ), Integer)
+                    masterValue = dbItem.getIntField(dr, "dj", False, 0)
+                    If currentValue = CONTRACT_DJ_DETAIL.None Then
+                        vContractInfo(contract_DJ) = masterValue
                     End If
 
-                    workValue2 = CType(vContractInfo(contract_DH), Integer)
-                    workValue = dbItem.getIntField(dr, "dh", False, 0)
-                    If workValue2 = 0 Then
-                        vContractInfo(contract_DH) = workValue
+                    currentValue = CType(vContractInfo(contract_DH), Integer)
+                    masterValue = dbItem.getIntField(dr, "dh", False, 0)
+                    If currentValue = CONTRACT_DH_DETAIL.None Then
+                        vContractInfo(contract_DH) = masterValue
                     End If
 
                     allSubjects = dbItem.getStringField(dr, "usable_subjects", True, "").Split(","c)
@@ -2811,10 +2811,10 @@ Namespace contracts
             Dim subjectCount As Integer = 0
 
             Using sys As New contracts.Contract
-                For Each kcode In sys.SUBJECT_CODES
-                    If SubjectInfo.ContainsKey(kcode) AndAlso CBool(SubjectInfo(kcode)) = True Then
+                For Each subjectCode In sys.SUBJECT_CODES
+                    If SubjectInfo.ContainsKey(subjectCode) AndAlso CBool(SubjectInfo(subjectCode)) = True Then
                         If subjectCount > 0 Then workText.Append(",")
-                        workText.Append(kcode.ToString)
+                        workText.Append(subjectCode.ToString)
                         subjectCount += 1
                     End If
                 Next
