@@ -2595,7 +2595,6 @@ Namespace contracts
 
         Public Sub setSubjectInfo(ByVal pConn As Data.Common.DbConnection)
             Dim sqlText As New System.Text.StringBuilder
-            Dim subjectCount As Integer = 0
             Dim cmdParam As ArrayList = Nothing
 
             sqlText.Append("UPDATE t_contract SET ")
