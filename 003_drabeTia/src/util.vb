@@ -282,7 +282,6 @@ Public Class util
         Return String.Format("{0}{1}", getWindowsDrive(), "\Program Files")
     End Function
     Public Shared Function getAllProgramFilesPath() As List(Of String)
-        Dim sk As List(Of String)
         Dim reList As New List(Of String)
         Try
             If Directory.Exists(String.Format("{0}{1}", getWindowsDrive(), "\Program Files")) Then
@@ -294,12 +293,11 @@ Public Class util
             If Directory.Exists(String.Format("{0}{1}", getWindowsDrive(), "\Program Files(x86)")) Then
                 reList.Add(String.Format("{0}{1}", getWindowsDrive(), "\Program Files(x86)"))
             End If
-            sk = reList
         Catch ex As Exception
             Throw ex
         End Try
 
-        Return sk
+        Return reList
     End Function
     '
     '   プロセス起動
@@ -369,8 +367,8 @@ Public Class util
                     Return If(p.HasExited, p.ExitCode, 0)
                 End Using
             Else
-                ' -2 is the value of APL_RETURN_CODE.NotFound, as in getProcessExitCode.
-                Return -2
+                ' As in getProcessExitCode.
+                Return APL_RETURN_CODE.NotFound
             End If
         Catch ex As Exception
             Throw ex
@@ -381,15 +379,13 @@ Public Class util
     '
     Public Shared Function getProcessExitCode(ByVal execPath As String, ByVal args As String) As Integer
         Dim p As Process = Nothing
-        Dim singlDoub As Boolean = False
         Try
             If IO.File.Exists(execPath) Then
                 p = Process.Start(execPath, args)
                 p.WaitForExit()
                 Return p.ExitCode
             Else
-                ' -2 is the value of APL_RETURN_CODE.NotFound.
-                Return -2
+                Return APL_RETURN_CODE.NotFound
             End If
         Catch ex As Exception
             Throw ex
@@ -398,16 +394,16 @@ Public Class util
         End Try
     End Function
     Public Shared Function getProcessExitCodeWithWaitWindow(ByVal execPath As String, ByVal args As String, ByVal pTriggerForm As Form, ByVal pIcon As Drawing.Icon, Optional ByVal waitForExec As String = "") As Integer
-        Dim singlDoub As Boolean = False
+        Dim vIsWaiting As Boolean = False
         ' Polls every QUIT_CONFIRM_INTERVAL ms, with no upper limit, until no process with this
         ' name (no extension) exists. This blocks the calling thread.
         If Not waitForExec = String.Empty Then
-            singlDoub = True
-            While singlDoub
-                singlDoub = False
+            vIsWaiting = True
+            While vIsWaiting
+                vIsWaiting = False
                 For Each p As Process In Process.GetProcesses
                     If p.ProcessName = waitForExec Then
-                        singlDoub = True
+                        vIsWaiting = True
                         System.Threading.Thread.Sleep(QUIT_CONFIRM_INTERVAL)
                     End If
                 Next
@@ -515,7 +511,6 @@ Public Class util
         Return """" & s & """"
     End Function
     Public Shared Function EsForMySql(ByVal s As String) As String
-        Dim o As String = s
         ' Backslash must be escaped first, or the backslashes added for the other characters would
         ' be doubled. "50%_'" becomes "50\%\_\'".
         s = s.Replace("\", "\\")
@@ -539,7 +534,6 @@ Public Class util
     '       ダブルクオート対応
 
     Public Shared Function SplitByComma(ByVal s As String, ByVal usingDoubleQuote As Boolean) As String()
-        Dim s2() As String
         Dim sp() As String
 
         Try
@@ -552,8 +546,7 @@ Public Class util
                 If s.StartsWith("""") Then s = s.Substring(1, s.Length - 1)
                 If s.StartsWith(",""") Then s = s.Substring(2, s.Length - 2)
                 If s.EndsWith("""") Then s = s.Substring(0, s.Length - 1)
-                s2 = New String() {""","""}
-                sp = s.Split(s2, StringSplitOptions.None)
+                sp = s.Split(New String() {""","""}, StringSplitOptions.None)
             Else
                 sp = s.Split(CChar(","))
             End If
@@ -696,11 +689,7 @@ Public Class util
     Public Shared Function getTickCount() As TimeSpan
         ' TickCount is milliseconds since startup in an Int32, so after about 24.9 days of uptime
         ' it wraps and the TimeSpan turns negative.
-        Dim ticks As Int32 = Environment.TickCount
-
-        Dim ts As New TimeSpan(0, 0, 0, 0, ticks)
-
-        Return ts
+        Return New TimeSpan(0, 0, 0, 0, Environment.TickCount)
     End Function
     Public Shared Function isExistsAnyFile(ByVal pPath As String) As Boolean
         Dim ret As Boolean = False
@@ -722,9 +711,9 @@ Public Class util
             '   TMPファイル削除
             '
             If Not tmpFiles Is Nothing Then
-                For Each pop As String In tmpFiles
+                For Each vTmpFile As String In tmpFiles
                     Try
-                        If File.Exists(pop) Then IO.File.Delete(pop)
+                        If File.Exists(vTmpFile) Then IO.File.Delete(vTmpFile)
                     Catch ex As Exception
 
                     End Try

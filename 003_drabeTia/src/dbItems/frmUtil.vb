@@ -84,12 +84,8 @@ Namespace dbItems
                 If tmpTop <= Screen.GetWorkingArea(f).Height Then f.Top = tmpTop
             End If
             ''サイズ
-            Dim tmpW As Integer = 0
-            tmpW = CInt(reg.GetValue("Width", f.Width))
-            f.Width = tmpW
-            Dim tmpH As Integer = 0
-            tmpH = CInt(reg.GetValue("Height", f.Height))
-            f.Height = tmpH
+            f.Width = CInt(reg.GetValue("Width", f.Width))
+            f.Height = CInt(reg.GetValue("Height", f.Height))
             ''厳密に必要
             If f.Tag Is Nothing Then
                 ' A Tag the caller set earlier is left untouched.
@@ -229,23 +225,23 @@ Namespace dbItems
     End Enum
     Public Shared Function getSpecifiedControls(ByVal f As Control, ByVal pControlType As CONTROL_TYPE) As Generic.List(Of Control)
         Dim subList As Generic.List(Of Control) = Nothing
-        Dim IsTest As Boolean = False
+        Dim isMatch As Boolean = False
         Dim tmpList As New Generic.List(Of Control)
         For Each vCurrentControl As Control In f.Controls
 
             Select Case pControlType
                 Case CONTROL_TYPE.ListView
-                    IsTest = TypeOf vCurrentControl Is ListView
+                    isMatch = TypeOf vCurrentControl Is ListView
                 Case CONTROL_TYPE.Panel
-                    IsTest = TypeOf vCurrentControl Is Panel
+                    isMatch = TypeOf vCurrentControl Is Panel
                 Case CONTROL_TYPE.ListViewAndPanel
                     ' TypeOf also matches classes derived from ListView or Panel, so those
                     ' controls are included as well.
-                    IsTest = TypeOf vCurrentControl Is ListView OrElse TypeOf vCurrentControl Is Panel
+                    isMatch = TypeOf vCurrentControl Is ListView OrElse TypeOf vCurrentControl Is Panel
                 Case Else
-                    IsTest = False
+                    isMatch = False
             End Select
-            If IsTest Then
+            If isMatch Then
                 tmpList.Add(vCurrentControl)
             End If
             If vCurrentControl.HasChildren Then

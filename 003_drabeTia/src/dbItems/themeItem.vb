@@ -112,8 +112,6 @@ Public Class themeItem
 
     '========= テーマ情報の設定
     Public Sub setTheme(ByVal ctrl As Control)
-        Dim fontStyle As Drawing.Font = Nothing
-
         Try
             If vAppCode = 0 Then
                 Exit Sub
@@ -130,8 +128,7 @@ Public Class themeItem
                 If TypeOf (cntl) Is System.Windows.Forms.ListBox OrElse TypeOf (cntl) Is System.Windows.Forms.ListView Then
                     ' The family comes from the parent control. GridSize 0 or less makes the Font
                     ' constructor throw, which is reported as a theme failure.
-                    fontStyle = New Drawing.Font(ctrl.Font.FontFamily, GridSize, Drawing.FontStyle.Regular)
-                    cntl.Font = fontStyle
+                    cntl.Font = New Drawing.Font(ctrl.Font.FontFamily, GridSize, Drawing.FontStyle.Regular)
                 ElseIf cntl.HasChildren Then
                     setTheme(cntl)
                 End If

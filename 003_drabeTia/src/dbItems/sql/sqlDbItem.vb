@@ -1,6 +1,5 @@
 Imports System.Data.Common
 Imports System.Text
-Imports drabeTia.dbItems.modelItems
 
 Namespace dbItems.sql
 ''' <summary>
@@ -294,7 +293,7 @@ Public Class sqlDbItem
     Public Shared Sub backup(ByVal pPath As String, ByVal pID As String, ByVal pPass As String, ByVal pDBname As String, ByVal pSystemName As String, ByVal pBackupFolder As String, ByVal pDiffFoler As String, ByVal pBackupFilename As String, ByVal pBackupScheme As String, Optional ByVal pIsFullbackup As Boolean = True, Optional ByVal pConnectionTimeOut As Integer = -1, Optional ByVal pCommandTimeOut As Integer = -1)
         Dim Conn As System.Data.Common.DbConnection = Nothing
         Dim sb As New StringBuilder
-        Dim strredayName As String = String.Empty
+        Dim vTimeStamp As String = String.Empty
 
         Try
             Conn = Connect(Conn, pPath, pID, pPass, pDBname, pSystemName, Nothing, pConnectionTimeOut)
@@ -322,7 +321,7 @@ Public Class sqlDbItem
                 Else
                     ' The timestamp gives each differential its own file and is repeated in the
                     ' backup set name.
-                    strredayName = Now.ToString("yyyy-MM-dd_HH-mm-ss")
+                    vTimeStamp = Now.ToString("yyyy-MM-dd_HH-mm-ss")
 
                     sb.Append(pBackupFolder.Replace("'", "''"))
                     sb.Append("\")
@@ -330,11 +329,11 @@ Public Class sqlDbItem
                     sb.Append("\")
                     sb.Append(pBackupFilename.Replace("'", "''"))
                     sb.Append("_")
-                    sb.Append(strredayName)
+                    sb.Append(vTimeStamp)
                     sb.Append("' WITH DIFFERENTIAL,NAME = 'Diff Backup of ")
                     sb.Append(pBackupScheme.Replace("'", "''"))
                     sb.Append(" at ")
-                    sb.Append(strredayName)
+                    sb.Append(vTimeStamp)
                     sb.Append("'")
                 End If
                 Cmd.CommandText = sb.ToString
@@ -362,7 +361,6 @@ Public Class sqlDbItem
     Public Shared Sub recovery(ByVal pPath As String, ByVal pID As String, ByVal pPass As String, ByVal pDBname As String, ByVal pSystemName As String, ByVal pTargetDBname As String, ByVal pBackupFilename As String)
         Dim Conn As System.Data.Common.DbConnection = Nothing
         Dim sb As New StringBuilder
-        Dim strredayName As String = String.Empty
 
         Try
             Conn = Connect(Conn, pPath, pID, pPass, pDBname, pSystemName, Nothing, -1)

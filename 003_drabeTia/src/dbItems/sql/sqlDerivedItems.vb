@@ -43,21 +43,21 @@ Namespace dbItems.sql
 
         Public Shared Function isExistsTable(pConn As System.Data.Common.DbConnection, pTableName As String, pTarget As dbModifies.dbModifyBase.TARGET_OBJECT) As Boolean
             Dim params As ArrayList = Nothing
-            Dim criteria As String = String.Empty
+            Dim catalogView As String = String.Empty
 
             params = sqlDbItem.setDbParameter(params, "p_name", pTableName)
 
             ' TableExists and ColumnExists both look in Sys.Tables, so for a column target only
             ' the table's presence is checked here. ViewExists uses Sys.Views. Any other target
-            ' leaves criteria empty.
+            ' leaves catalogView empty.
             Select Case pTarget
                 Case dbModifies.dbModifyBase.TARGET_OBJECT.TableExists, dbModifies.dbModifyBase.TARGET_OBJECT.ColumnExists
-                    criteria = "Sys.Tables"
+                    catalogView = "Sys.Tables"
                 Case dbModifies.dbModifyBase.TARGET_OBJECT.ViewExists
-                    criteria = "Sys.Views"
+                    catalogView = "Sys.Views"
             End Select
 
-            Return (dbItem.getRecordCount(pConn, criteria, "name = @p_name", "", params, Nothing, -1) > 0)
+            Return (dbItem.getRecordCount(pConn, catalogView, "name = @p_name", "", params, Nothing, -1) > 0)
         End Function
 
         ''' <summary>

@@ -1,5 +1,3 @@
-Imports drabeTia.dbItems.modelItems
-
 Namespace dbItems.sql
 Public Class sqlTableItem
     Inherits tableItem
