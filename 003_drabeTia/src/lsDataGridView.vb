@@ -296,7 +296,6 @@ Public Class lsDataGridView
     ''' </summary>
     Private Sub RollingCell()
         Dim idx As Integer = 0
-        Dim lastVisibleIdx As Integer = 0
         Dim gotoCurrentPosition As Boolean = False
 
         'カーソルの移動先を取得
@@ -413,7 +412,6 @@ Public Class lsDataGridView
     ''' stops the loop silently, leaving earlier rows already changed.
     ''' </summary>
     Public Sub setAllCheck(ByVal pIsChecked As Boolean, ByVal pCheckCol As DataGridViewCheckBoxColumn)
-        Dim flg As Boolean = False
 
         Try
 
@@ -441,9 +439,9 @@ Public Class lsDataGridView
     ''' </summary>
     Public Function moveRowItem(ByVal pDirection As RowMoveDirection, Optional ByVal pTarget As RowTarget = RowTarget.Both) As ROWMOVE_RESULT
         Dim itemIndex As Integer = 0
-        Dim topNum As Integer = 0
-        Dim dt As System.Collections.Specialized.OrderedDictionary = Nothing
-        Dim currentRow As DataGridViewRow = Nothing
+        Dim insertIndex As Integer = 0
+        Dim targetRows As System.Collections.Specialized.OrderedDictionary = Nothing
+        Dim moveRow As DataGridViewRow = Nothing
         Dim rtn As ROWMOVE_RESULT = ROWMOVE_RESULT.NotMoved
         Dim keepCurrent As Boolean = False
 
@@ -452,55 +450,55 @@ Public Class lsDataGridView
             frmUtil.BeginUpdate(Me)
 
             'sorted by row index
-            dt = Me.getOrderedSelectedItems(pTarget)
+            targetRows = Me.getOrderedSelectedItems(pTarget)
             ' Early returns still reach EndUpdate through Finally.
-            If dt.Count < 1 Then Return ROWMOVE_RESULT.NotMoved
+            If targetRows.Count < 1 Then Return ROWMOVE_RESULT.NotMoved
 
             If pDirection = RowMoveDirection.Up Then
-                ' dt(0) is by position, not by row-index key, so it is the topmost target row.
-                If (CType(dt(0), DataGridViewRow)).Index = 0 Then Return ROWMOVE_RESULT.NotMoved
+                ' targetRows(0) is by position, not by row-index key, so it is the topmost target row.
+                If (CType(targetRows(0), DataGridViewRow)).Index = 0 Then Return ROWMOVE_RESULT.NotMoved
                 ' Processed top to bottom, so each row takes the slot its upper neighbour just
                 ' left. Rows 2 and 3 become 1 and 2; rows 2 and 5 become 1 and 4.
-                For Each dRow As DataGridViewRow In dt.Values
+                For Each dRow As DataGridViewRow In targetRows.Values
 
                     '現在のセルが選択行上にあると消えてしまうため一時的に退避させる
                     keepCurrent = (Me.CurrentCell.RowIndex = dRow.Index)
 
-                    topNum = dRow.Index - 1
+                    insertIndex = dRow.Index - 1
                     Me.Rows.Remove(dRow)
-                    Me.Rows.Insert(topNum, dRow)
+                    Me.Rows.Insert(insertIndex, dRow)
 
                     If keepCurrent = True Then
                         CurrentCell = Me.Rows(dRow.Index).Cells(Me.CurrentCell.ColumnIndex)
                     End If
                 Next
-                If (CType(dt(0), DataGridViewRow)).Displayed = False Then
-                    Me.FirstDisplayedScrollingRowIndex = CType(dt(0), DataGridViewRow).Index
+                If (CType(targetRows(0), DataGridViewRow)).Displayed = False Then
+                    Me.FirstDisplayedScrollingRowIndex = CType(targetRows(0), DataGridViewRow).Index
                 End If
 
                 rtn = ROWMOVE_RESULT.MovedUp
 
             Else
-                If CType(dt(dt.Count - 1), DataGridViewRow).Index >= If(Me.NewRowIndex < 0, Me.Rows.Count, Me.NewRowIndex) - 1 Then Return ROWMOVE_RESULT.NotMoved
+                If CType(targetRows(targetRows.Count - 1), DataGridViewRow).Index >= If(Me.NewRowIndex < 0, Me.Rows.Count, Me.NewRowIndex) - 1 Then Return ROWMOVE_RESULT.NotMoved
 
                 ' Processed bottom to top for the same reason; rows 4 and 5 become 5 and 6.
-                For itemIndex = dt.Count - 1 To 0 Step -1
-                    currentRow = CType(dt(itemIndex), DataGridViewRow)
+                For itemIndex = targetRows.Count - 1 To 0 Step -1
+                    moveRow = CType(targetRows(itemIndex), DataGridViewRow)
 
                     '現在のセルが選択行上にあると消えてしまうため一時的に退避させる
-                    keepCurrent = (Me.CurrentCell.RowIndex = currentRow.Index)
+                    keepCurrent = (Me.CurrentCell.RowIndex = moveRow.Index)
 
-                    topNum = currentRow.Index + 1
-                    Me.Rows.Remove(currentRow)
-                    Me.Rows.Insert(topNum, currentRow)
+                    insertIndex = moveRow.Index + 1
+                    Me.Rows.Remove(moveRow)
+                    Me.Rows.Insert(insertIndex, moveRow)
 
                     If keepCurrent = True Then
-                        CurrentCell = Me.Rows(currentRow.Index).Cells(Me.CurrentCell.ColumnIndex)
+                        CurrentCell = Me.Rows(moveRow.Index).Cells(Me.CurrentCell.ColumnIndex)
                     End If
                 Next
 
-                If CType(dt(dt.Count - 1), DataGridViewRow).Displayed = False Then
-                    Me.FirstDisplayedScrollingRowIndex = CType(dt(dt.Count - 1), DataGridViewRow).Index
+                If CType(targetRows(targetRows.Count - 1), DataGridViewRow).Displayed = False Then
+                    Me.FirstDisplayedScrollingRowIndex = CType(targetRows(targetRows.Count - 1), DataGridViewRow).Index
                 End If
 
                 rtn = ROWMOVE_RESULT.MovedDown

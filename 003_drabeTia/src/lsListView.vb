@@ -283,15 +283,15 @@ Public Class lsListView
 
     Public Function getSelectedItems() As List(Of ListViewItem)
         Dim vResult As New List(Of ListViewItem)
-        Dim pCheckLvis As List(Of ListViewItem)
+        Dim vCheckedLvis As List(Of ListViewItem)
         Dim vCheckedCount As Integer = 0
         Dim i As Integer = 0
 
-        pCheckLvis = Nothing
+        vCheckedLvis = Nothing
 
         If MyBase.VirtualMode Then
-            pCheckLvis = getCheckedItems()
-            vCheckedCount = pCheckLvis.Count
+            vCheckedLvis = getCheckedItems()
+            vCheckedCount = vCheckedLvis.Count
         Else
             vCheckedCount = MyBase.CheckedItems.Count
         End If
@@ -300,7 +300,7 @@ Public Class lsListView
         ' The result is empty when neither exists.
         If vCheckedCount > 0 Then
             If MyBase.VirtualMode Then
-                For Each tmpLvi As ListViewItem In pCheckLvis
+                For Each tmpLvi As ListViewItem In vCheckedLvis
                     vResult.Add(tmpLvi)
                 Next
             Else
@@ -329,19 +329,19 @@ Public Class lsListView
     End Function
 
     Public Function getSelectedItem(Optional ByVal pIsMultiError As Boolean = False) As ListViewItem
-        Dim pSelectedLvis As List(Of ListViewItem) = Nothing
+        Dim vSelectedLvis As List(Of ListViewItem) = Nothing
         Try
-            pSelectedLvis = getSelectedItems()
+            vSelectedLvis = getSelectedItems()
             ' Returns Nothing for an empty result. With several rows, the first one in
             ' getSelectedItems order is returned unless pIsMultiError is set, in which case an
             ' exception is thrown.
-            If pSelectedLvis.Count = 1 Then
-                Return pSelectedLvis(0)
-            ElseIf pSelectedLvis.Count > 1 Then
+            If vSelectedLvis.Count = 1 Then
+                Return vSelectedLvis(0)
+            ElseIf vSelectedLvis.Count > 1 Then
                 If pIsMultiError Then
                     Throw New Exception("この操作では複数データの選択はできません。")
                 Else
-                    Return pSelectedLvis(0)
+                    Return vSelectedLvis(0)
                 End If
             Else
                 Return Nothing
@@ -819,13 +819,13 @@ Public Class lsListView
 
     Public Sub mnuLsListView_onClick(ByVal sender As System.Object, ByVal e As System.EventArgs)
         ' The sender must belong to a ContextMenuStrip opened on an lsListView.
-        Dim pCMenu As System.Windows.Forms.ContextMenuStrip = DirectCast(DirectCast(sender, ToolStripMenuItem).Owner, System.Windows.Forms.ContextMenuStrip)
-        Dim pListView As lsListView = DirectCast(pCMenu.SourceControl, Global.drabeTia.lsListView)
-        Dim pMenuItem As ToolStripMenuItem = DirectCast(sender, System.Windows.Forms.ToolStripMenuItem)
+        Dim vCMenu As System.Windows.Forms.ContextMenuStrip = DirectCast(DirectCast(sender, ToolStripMenuItem).Owner, System.Windows.Forms.ContextMenuStrip)
+        Dim vListView As lsListView = DirectCast(vCMenu.SourceControl, Global.drabeTia.lsListView)
+        Dim vMenuItem As ToolStripMenuItem = DirectCast(sender, System.Windows.Forms.ToolStripMenuItem)
         ' The KeepLineStatus setter already renames the menu item; the next line sets the same
         ' caption again.
-        pListView.KeepLineStatus = Not pListView.KeepLineStatus
-        pMenuItem = setLsListViewMenu(DirectCast(sender, System.Windows.Forms.ToolStripMenuItem), pListView.KeepLineStatus)
+        vListView.KeepLineStatus = Not vListView.KeepLineStatus
+        setLsListViewMenu(vMenuItem, vListView.KeepLineStatus)
     End Sub
 
     ''' <summary>
